@@ -1,0 +1,48 @@
+Imports System.Globalization
+Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>Plays the front end: a screen's files, its request XML, and what the reply holds.</summary>
+Public Class Front
+    Public Sub New()
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-GB")
+    End Sub
+
+    Public Shared Function ScreenFile(ByVal strName As String) As String
+        Return File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Data", "Screens", strName))
+    End Function
+
+    ''' <summary>A request of the screen's front end; Detail holds the DETAIL's tables.</summary>
+    Public Shared Function Request(ByVal strMnu As String, ByVal strOprtn As String, ByVal Detail As XElement, Optional ByVal strUsr As String = "MAKER1", Optional ByVal strBr As String = "001") As String
+        Static intSeq As Integer
+        intSeq += 1
+        Dim ent As New XElement("ENTITY",
+            New XElement("evMnuId", strMnu), New XElement("evUsrId", strUsr),
+            New XElement("evDateTime", "15-01-2026 10:00:" & intSeq.ToString("000")), New XElement("evUsrBrwLang", "en-US"),
+            New XElement("evOprtnTag", strOprtn), New XElement("evBrId", strBr), New XElement("evScrId", strMnu & "SCR"),
+            New XElement("evBusnsDt", "15-01-2026"), New XElement("evBrCyId", "INR"))
+        Return New XElement("MESSAGE", ent, Detail, New XElement("ERRMSG")).ToString()
+    End Function
+
+    Public Shared Function Detail(ByVal ParamArray Tables() As Object) As XElement
+        Return New XElement("DETAIL", Tables)
+    End Function
+
+    ''' <summary>A table row from "Column=value" pairs.</summary>
+    Public Shared Function Row(ByVal strTable As String, ByVal ParamArray Pairs() As String) As XElement
+        Return New XElement(strTable, Pairs.Select(Function(p) New XElement(p.Split("="c)(0), p.Substring(p.IndexOf("="c) + 1))))
+    End Function
+
+    Public Shared Function Value(ByVal strReply As String, ByVal strTable As String, ByVal strColumn As String) As String
+        Return XElement.Parse(strReply).Element("DETAIL").Element(strTable).Element(strColumn).Value
+    End Function
+
+    Public Shared Function Entity(ByVal strReply As String, ByVal strName As String) As String
+        Return XElement.Parse(strReply).Element("ENTITY").Element(strName).Value
+    End Function
+
+    Public Shared Function Codes(ByVal strReply As String) As String
+        Return String.Join(",", XElement.Parse(strReply).Element("ERRMSG").Elements("MSG").Select(Function(m) m.Attribute("CODE").Value))
+    End Function
+End Class
