@@ -1,11 +1,33 @@
-' Stands in for the maker's framework (TTSeqCreator), which can't be had: a counter per purpose and branch.
+' Stands in for the maker's framework (TTSeqCreator), which can't be had: a counter per purpose
+' and branch in FRW_tSeq.
+Imports TTDataAccess.FRW.TTDataAccess
+Imports UnAuth = WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
+
 Namespace WELNONOFRW.FRW.TTSeqCreator
     Public Class DAComCon_SeqCreator
+        ''' <summary>The next free value, as XML with a Value column; takes nothing.</summary>
         Public Function GetNextValue(ByVal strKey As String, ByVal strPurpose As String, ByVal strBrID As String) As String
-            Throw New NotImplementedException("Filled by the issue 'Locker types end to end'")
+            Return SeqXML(NextFree(strKey, strPurpose, strBrID), "0")
         End Function
+
+        ''' <summary>
+        ''' Takes strValue when it is the next free value (Changed "0"), else takes the next free
+        ''' value (Changed "1"); Value is the one taken.
+        ''' </summary>
         Public Function SetNextValue(ByVal strKey As String, ByVal strValue As String, ByVal strPurpose As String, ByVal strX As String, ByVal strBrID As String) As String
-            Throw New NotImplementedException("Filled by the issue 'Locker types end to end'")
+            Dim lngNext As Long = NextFree(strKey, strPurpose, strBrID)
+            UnAuth.Execute(strKey, "INSERT INTO FRW_tSeq (Purpose, BrID, LastValue) VALUES (@Purpose, @BrID, @Value) ON CONFLICT (Purpose, BrID) DO UPDATE SET LastValue = @Value",
+                                   "@Purpose", strPurpose, "@BrID", strBrID, "@Value", lngNext)
+            Return SeqXML(lngNext, If(strValue = lngNext.ToString(), "0", "1"))
+        End Function
+
+        Private Function NextFree(ByVal strKey As String, ByVal strPurpose As String, ByVal strBrID As String) As Long
+            Dim dt As DataTable = New DAComCon().FuncGetTable(strKey, "SEQ", "SELECT LastValue FROM FRW_tSeq WHERE Purpose = @Purpose AND BrID = @BrID", "@Purpose", strPurpose, "@BrID", strBrID)
+            Return If(dt.Rows.Count = 0, 1, CLng(dt.Rows(0)("LastValue")) + 1)
+        End Function
+
+        Private Function SeqXML(ByVal lngValue As Long, ByVal strChanged As String) As String
+            Return "<SEQ><NEXT><Value>" & lngValue & "</Value><Changed>" & strChanged & "</Changed></NEXT></SEQ>"
         End Function
     End Class
 End Namespace

@@ -68,6 +68,7 @@ Namespace WELNONOFRW.FRW.TTXMLMessage
 
         ''' <summary>The caption of a field from the screen's caption XML, or the field's name when it has none.</summary>
         Public Shared Function FnReadCaption(ByVal strCaptionXML As String, ByVal strTable As String, ByVal strField As String) As String
+            If String.IsNullOrEmpty(strCaptionXML) Then Return strField
             Dim el As XElement = XElement.Parse(strCaptionXML).Element(strTable)?.Element(strField)
             Return If(el Is Nothing, strField, el.Value)
         End Function

@@ -1,13 +1,38 @@
 Imports System.Globalization
 Imports System.Threading
+Imports Microsoft.Data.Sqlite
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>Plays the front end: a screen's files, its request XML, and what the reply holds.</summary>
+''' <summary>Plays the front end: a screen's files, its request XML, what the reply holds, and a new database.</summary>
 Public Class Front
     Public Sub New()
         Thread.CurrentThread.CurrentCulture = New CultureInfo("en-GB")
     End Sub
+
+    ''' <summary>
+    ''' A new database from the shipped DDL with a few reference rows: branches 001 and 002, menus
+    ''' without a checker (LCKTYP) and with one (LCKTYPC), and product LCK01.
+    ''' </summary>
+    Protected Shared Sub NewDatabase()
+        Dim strFile As String = Path.Combine(Path.GetTempPath(), "locker-" & Guid.NewGuid().ToString("N") & ".db")
+        Environment.SetEnvironmentVariable("LOCKER_CNSTR", "Data Source=" & strFile)
+        Exec(File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Data", "Locker.sql")) & File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Framework.sql")) &
+             "INSERT INTO SYS_tBranch VALUES ('001', 'Main Branch'), ('002', 'City Branch');" &
+             "INSERT INTO LON_tPrdMst VALUES ('LCK01', 'Small Locker', 12, 'LCKACC');" &
+             "INSERT INTO LON_tPrdCharges VALUES ('LCK01', 'C1', 'Rent'), ('LCK01', 'C2', 'Key deposit');" &
+             "INSERT INTO SYS_tMenu VALUES ('LCKTYP', 'Locker types', '', 'N'), ('LCKTYPC', 'Locker types', '', 'Y');")
+    End Sub
+
+    ''' <summary>Runs SQL on the test database and answers the first value of its first row ("" when none).</summary>
+    Protected Shared Function Exec(ByVal strSql As String) As String
+        Using cn As New SqliteConnection(Environment.GetEnvironmentVariable("LOCKER_CNSTR"))
+            cn.Open()
+            Using cmd As New SqliteCommand(strSql, cn)
+                Return Convert.ToString(cmd.ExecuteScalar())
+            End Using
+        End Using
+    End Function
 
     Public Shared Function ScreenFile(ByVal strName As String) As String
         Return File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Data", "Screens", strName))

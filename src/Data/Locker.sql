@@ -1,0 +1,59 @@
+-- The locker module's tables and the reference tables its screens read.
+CREATE TABLE IF NOT EXISTS SYS_tBranch (
+    BrID TEXT PRIMARY KEY,
+    BrName TEXT NOT NULL
+);
+-- A menu, its product, and whether its entries need a checker (ChkApprv "Y").
+CREATE TABLE IF NOT EXISTS SYS_tMenu (
+    MnuID TEXT PRIMARY KEY,
+    MnuDesc TEXT,
+    PrdID TEXT,
+    ChkApprv TEXT NOT NULL DEFAULT 'N'
+);
+CREATE TABLE IF NOT EXISTS LON_tPrdMst (
+    PrdID TEXT PRIMARY KEY,
+    Prddesc TEXT NOT NULL,
+    LnPeriodMns INTEGER,
+    AutoGenPurp TEXT
+);
+CREATE TABLE IF NOT EXISTS LON_tPrdCharges (
+    PrdID TEXT NOT NULL,
+    ChargeId TEXT NOT NULL,
+    ChargeDesc TEXT,
+    PRIMARY KEY (PrdID, ChargeId)
+);
+CREATE TABLE IF NOT EXISTS LCK_tTypeEnt (
+    LckTypeID TEXT PRIMARY KEY,
+    LckTypeDesc TEXT,
+    BrID TEXT,
+    SecAmtChk TEXT,
+    SecPercentLBound TEXT,
+    SecPercentUBound TEXT,
+    Approve TEXT,
+    SendToEdit TEXT,
+    Reject TEXT,
+    CrtdBy TEXT,
+    CrtdDt TEXT,
+    LstModBy TEXT,
+    LstModDt TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT
+);
+CREATE TABLE IF NOT EXISTS LCK_tTypeEnt_H (
+    HDU_PK_ID INTEGER PRIMARY KEY,
+    LckTypeID TEXT,
+    LckTypeDesc TEXT,
+    BrID TEXT,
+    SecAmtChk TEXT,
+    SecPercentLBound TEXT,
+    SecPercentUBound TEXT,
+    Approve TEXT,
+    SendToEdit TEXT,
+    Reject TEXT,
+    CrtdBy TEXT,
+    CrtdDt TEXT,
+    LstModBy TEXT,
+    LstModDt TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT
+);
