@@ -12,7 +12,7 @@ Public Class Front
 
     ''' <summary>
     ''' A new database from the shipped DDL with a few reference rows: branches 001 and 002, menus
-    ''' without a checker (LCKTYP) and with one (LCKTYPC), and product LCK01.
+    ''' without a checker (LCKTYP, LCKOPR) and with one (LCKTYPC, LCKOPRC), and product LCK01.
     ''' </summary>
     Protected Shared Sub NewDatabase()
         Dim strFile As String = Path.Combine(Path.GetTempPath(), "locker-" & Guid.NewGuid().ToString("N") & ".db")
@@ -21,7 +21,8 @@ Public Class Front
              "INSERT INTO SYS_tBranch VALUES ('001', 'Main Branch'), ('002', 'City Branch');" &
              "INSERT INTO LON_tPrdMst VALUES ('LCK01', 'Small Locker', 12, 'LCKACC');" &
              "INSERT INTO LON_tPrdCharges VALUES ('LCK01', 'C1', 'Rent'), ('LCK01', 'C2', 'Key deposit');" &
-             "INSERT INTO SYS_tMenu VALUES ('LCKTYP', 'Locker types', '', 'N'), ('LCKTYPC', 'Locker types', '', 'Y');")
+             "INSERT INTO SYS_tMenu VALUES ('LCKTYP', 'Locker types', '', 'N'), ('LCKTYPC', 'Locker types', '', 'Y')," &
+             "('LCKOPR', 'Locker operations', 'LCK01', 'N'), ('LCKOPRC', 'Locker operations', 'LCK01', 'Y');")
     End Sub
 
     ''' <summary>Runs SQL on the test database and answers the first value of its first row ("" when none).</summary>

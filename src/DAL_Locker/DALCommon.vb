@@ -1,5 +1,6 @@
 Imports TTDataAccess.FRW.TTDataAccess
 Imports WELNONOFRW.FRW.TTDeveloper
+Imports WELNONOFRW.FRW.TTXMLMessage
 
 ''' <summary>What the locker DALs share: a table's row in a screen XML, SQL on the key's connection, rows as XML, and the writes of a master with its history.</summary>
 Friend Module DALCommon
@@ -31,6 +32,12 @@ Friend Module DALCommon
         Dim ds As New DataSet("ROWS")
         ds.Tables.Add(dt)
         Return New StrManip().FnDSToXML(ds)
+    End Function
+
+    ''' <summary>A lookup's answer as it is when it found the record, else its code and P019.</summary>
+    Friend Function NotFoundMessage(ByVal strRet() As String, ByVal strLang As String) As String()
+        If strRet(0) = "-1" Then Return strRet
+        Return {strRet(0), New clsXMLMessage().FuncAppendMessage("", "P019", "PROCESS", New StrManip().FNReadResource("P019", strLang, "MSG"), "")}
     End Function
 
     ''' <summary>"-1" and the product of the menu, in a PrdID column.</summary>

@@ -57,3 +57,47 @@ CREATE TABLE IF NOT EXISTS LCK_tTypeEnt_H (
     LstApprvdBy TEXT,
     LstApprvdDt TEXT
 );
+CREATE TABLE IF NOT EXISTS LCK_tOperations (
+    BrID TEXT NOT NULL,
+    PrdID TEXT NOT NULL,
+    AcctID TEXT NOT NULL,
+    DAcctID TEXT,
+    LckOprId TEXT NOT NULL,
+    OprDate TEXT,
+    VisitorName TEXT,
+    InTime TEXT,
+    OutTime TEXT,
+    Remarks TEXT,
+    Approve TEXT,
+    SendToEdit TEXT,
+    Reject TEXT,
+    CrtdBy TEXT,
+    CrtdDt TEXT,
+    LstModBy TEXT,
+    LstModDt TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, PrdID, AcctID, LckOprId)
+);
+CREATE TABLE IF NOT EXISTS LCK_tOperations_H (
+    HDU_PK_ID INTEGER PRIMARY KEY,
+    BrID TEXT,
+    PrdID TEXT,
+    AcctID TEXT,
+    DAcctID TEXT,
+    LckOprId TEXT,
+    OprDate TEXT,
+    VisitorName TEXT,
+    InTime TEXT,
+    OutTime TEXT,
+    Remarks TEXT,
+    Approve TEXT,
+    SendToEdit TEXT,
+    Reject TEXT,
+    CrtdBy TEXT,
+    CrtdDt TEXT,
+    LstModBy TEXT,
+    LstModDt TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT
+);
