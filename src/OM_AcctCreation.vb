@@ -656,13 +656,13 @@ Public Class OM_AcctCreation
 
                     If strLclRet(0) = "0" Then
                         StrApprove = "0"
-                        FnAssignToDS(DsRtn, "LstApprvdDt", strCrtdDtTime, "0")
-                        FnAssignToDS(DsRtn, "LstApprvdBy", "AUTO", "0")
-                        FnAssignToDS(DsRtn, "SendToEdit", "N", "0")
-                        FnAssignToDS(DsRtn, "Approve", "Y", "0")
-                        FnAssignToDS(DsRtn, "CrtdDt", strCrtdDtTime, "0")
-                        FnAssignToDS(DsRtn, "CrtdBy", strCrtdBy, "0")
-                        FnAssignToDS(DsRtn, "Reject", "N", "0")
+                        FnAssignToDS(DsRtn, "LstApprvdDt", strCrtdDtTime, "LCK_tInstEnt")
+                        FnAssignToDS(DsRtn, "LstApprvdBy", "AUTO", "LCK_tInstEnt")
+                        FnAssignToDS(DsRtn, "SendToEdit", "N", "LCK_tInstEnt")
+                        FnAssignToDS(DsRtn, "Approve", "Y", "LCK_tInstEnt")
+                        FnAssignToDS(DsRtn, "CrtdDt", strCrtdDtTime, "LCK_tInstEnt")
+                        FnAssignToDS(DsRtn, "CrtdBy", strCrtdBy, "LCK_tInstEnt")
+                        FnAssignToDS(DsRtn, "Reject", "N", "LCK_tInstEnt")
 
                         ' LON_tAcctCharges must have at least one row. Its ChargeId holds the
                         ' pipe-separated selection, and an empty string means no charges were

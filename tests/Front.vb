@@ -12,7 +12,8 @@ Public Class Front
 
     ''' <summary>
     ''' A new database from the shipped DDL with a few reference rows: branches 001 and 002, menus
-    ''' without a checker (LCKTYP, LCKOPR) and with one (LCKTYPC, LCKOPRC), and product LCK01.
+    ''' without a checker (LCKTYP, LCKOPR, LCKACC) and with one (LCKTYPC, LCKOPRC, LCKACCC),
+    ''' product LCK01 and customer C001 with a home address.
     ''' </summary>
     Protected Shared Sub NewDatabase()
         Dim strFile As String = Path.Combine(Path.GetTempPath(), "locker-" & Guid.NewGuid().ToString("N") & ".db")
@@ -22,7 +23,10 @@ Public Class Front
              "INSERT INTO LON_tPrdMst VALUES ('LCK01', 'Small Locker', 12, 'LCKACC');" &
              "INSERT INTO LON_tPrdCharges VALUES ('LCK01', 'C1', 'Rent'), ('LCK01', 'C2', 'Key deposit');" &
              "INSERT INTO SYS_tMenu VALUES ('LCKTYP', 'Locker types', '', 'N'), ('LCKTYPC', 'Locker types', '', 'Y')," &
-             "('LCKOPR', 'Locker operations', 'LCK01', 'N'), ('LCKOPRC', 'Locker operations', 'LCK01', 'Y');")
+             "('LCKOPR', 'Locker operations', 'LCK01', 'N'), ('LCKOPRC', 'Locker operations', 'LCK01', 'Y')," &
+             "('LCKACC', 'Locker accounts', 'LCK01', 'N'), ('LCKACCC', 'Locker accounts', 'LCK01', 'Y');" &
+             "INSERT INTO CUS_tCusMst VALUES ('C001', 'A Holder', '01-01-1980', '001');" &
+             "INSERT INTO SAM_tAddDetl (PURPOSE, ID, SUBID, ADDTYPE, ADDRESS1, CITY, APPROVE) VALUES ('CUS', 'C001', '1', 'HOME', '1 High Street', 'Town', 'Y');")
     End Sub
 
     ''' <summary>Runs SQL on the test database and answers the first value of its first row ("" when none).</summary>

@@ -12,6 +12,14 @@ Friend Module DALCommon
         Return New StrManip().FnXMLToDS(strXML, "").Tables(strTable).Rows(0)
     End Function
 
+    ''' <summary>The DETAIL of a screen's request or reply XML, every column it holds read as it stands.</summary>
+    Friend Function DetailDS(ByVal strXML As String) As DataSet
+        Dim colnEnt() As Collection = Nothing
+        Dim ds As New DataSet
+        Call New clsXMLMessage().FuncGetXMLString(strXML, colnEnt, ds, "", "")
+        Return ds
+    End Function
+
     ''' <summary>The row's value of strColumn, "" when the row has no such column.</summary>
     Friend Function FieldValue(ByVal row As DataRow, ByVal strColumn As String) As String
         Return If(row.Table.Columns.Contains(strColumn), CStr(row(strColumn)), "")
@@ -48,7 +56,7 @@ Friend Module DALCommon
 
     ''' <summary>Inserts the row's values of strFields into strTable, with the flag columns given as pairs of a column and its value.</summary>
     Friend Function InsertRow(ByVal strKey As String, ByVal strTable As String, ByVal strFields As String, ByVal row As DataRow, ByVal ParamArray Flags() As Object) As String()
-        Dim lstCols As List(Of String) = Split(strFields, ", ").ToList()
+        Dim lstCols As List(Of String) = Split(strFields, ", ").Where(Function(f) f <> "").ToList()
         Dim lstParam As List(Of Object) = FieldParams(row, lstCols)
         For i As Integer = 0 To Flags.Length - 2 Step 2
             lstCols.Add(Flags(i))

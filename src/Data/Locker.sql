@@ -101,3 +101,72 @@ CREATE TABLE IF NOT EXISTS LCK_tOperations_H (
     LstApprvdBy TEXT,
     LstApprvdDt TEXT
 );
+CREATE TABLE IF NOT EXISTS CUS_tCusMst (
+    CusID TEXT PRIMARY KEY,
+    CusName TEXT NOT NULL,
+    DOB TEXT,
+    BrID TEXT
+);
+CREATE TABLE IF NOT EXISTS LCK_tInstEnt (
+    BrID TEXT NOT NULL,
+    PrdID TEXT NOT NULL,
+    AcctID TEXT NOT NULL,
+    CusID TEXT,
+    AcctName TEXT,
+    CyID TEXT,
+    OpeningDt TEXT,
+    TennureMonths TEXT,
+    ExpiryDt TEXT,
+    AccStatus TEXT,
+    AcctLevelAdd TEXT,
+    Approve TEXT,
+    SendToEdit TEXT,
+    Reject TEXT,
+    CrtdBy TEXT,
+    CrtdDt TEXT,
+    LstModBy TEXT,
+    LstModDt TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, PrdID, AcctID)
+);
+CREATE TABLE IF NOT EXISTS LCK_tInstEnt_H (
+    HDU_PK_ID INTEGER PRIMARY KEY,
+    BrID TEXT,
+    PrdID TEXT,
+    AcctID TEXT,
+    CusID TEXT,
+    AcctName TEXT,
+    CyID TEXT,
+    OpeningDt TEXT,
+    TennureMonths TEXT,
+    ExpiryDt TEXT,
+    AccStatus TEXT,
+    AcctLevelAdd TEXT,
+    Approve TEXT,
+    SendToEdit TEXT,
+    Reject TEXT,
+    CrtdBy TEXT,
+    CrtdDt TEXT,
+    LstModBy TEXT,
+    LstModDt TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT
+);
+-- An account's charges, one row a charge.
+CREATE TABLE IF NOT EXISTS LON_tAcctCharges (
+    BrID TEXT NOT NULL,
+    PrdID TEXT NOT NULL,
+    AcctID TEXT NOT NULL,
+    ChargeId TEXT NOT NULL,
+    Approve TEXT,
+    SendToEdit TEXT,
+    Reject TEXT,
+    CrtdBy TEXT,
+    CrtdDt TEXT,
+    LstModBy TEXT,
+    LstModDt TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT,
+    PRIMARY KEY (BrID, PrdID, AcctID, ChargeId)
+);
