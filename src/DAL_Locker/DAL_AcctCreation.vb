@@ -5,7 +5,7 @@
 ''' </summary>
 Public Class DAL_AcctCreation
     Private Const Table As String = "LCK_tInstEnt"
-    Private Const Fields As String = "BrID, PrdID, AcctID, CusID, AcctName, CyID, OpeningDt, TennureMonths, ExpiryDt, AccStatus, AcctLevelAdd"
+    Friend Const Fields As String = "BrID, PrdID, AcctID, CusID, AcctName, CyID, OpeningDt, TennureMonths, ExpiryDt, AccStatus, AcctLevelAdd"
     Private Const Keys As String = "BrID, PrdID, AcctID"
     Private Const KeyFilter As String = " WHERE BrID = @BrID AND PrdID = @PrdID AND AcctID = @AcctID"
 
