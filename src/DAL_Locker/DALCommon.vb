@@ -42,10 +42,10 @@ Friend Module DALCommon
         Return New StrManip().FnDSToXML(ds)
     End Function
 
-    ''' <summary>A lookup's answer as it is when it found the record, else its code and P019.</summary>
-    Friend Function NotFoundMessage(ByVal strRet() As String, ByVal strLang As String) As String()
+    ''' <summary>A lookup's or a write's answer as it is when it succeeded ("-1"), else its code and the message strCode.</summary>
+    Friend Function FailMessage(ByVal strRet() As String, ByVal strCode As String, ByVal strLang As String) As String()
         If strRet(0) = "-1" Then Return strRet
-        Return {strRet(0), New clsXMLMessage().FuncAppendMessage("", "P019", "PROCESS", New StrManip().FNReadResource("P019", strLang, "MSG"), "")}
+        Return {strRet(0), New clsXMLMessage().FuncAppendMessage("", strCode, "PROCESS", New StrManip().FNReadResource(strCode, strLang, "MSG"), "")}
     End Function
 
     ''' <summary>"-1" and the product of the menu, in a PrdID column.</summary>

@@ -83,7 +83,7 @@ Public Class DAL_AcctCreation
         Dim strRet() As String = UpdateRow(strKey, Table, Fields, Keys, row, lstFlags.ToArray())
         If strRet(0) = "-1" Then strRet = WriteCharges(strKey, ds, row, lstFlags)
         If strRet(0) = "-1" AndAlso strOprtn = "A" Then strRet = WriteHist(strKey, Table, Fields, Keys, row)
-        Return NotFoundMessage(strRet, "en-US")
+        Return FailMessage(strRet, "P019", "en-US")
     End Function
 
     ''' <summary>"-1" when an approved account exists.</summary>
@@ -95,7 +95,7 @@ Public Class DAL_AcctCreation
     Public Function Fn_LCK_sAcctInst_DEL(ByVal strKey As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strOprtn As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strLang As String) As String()
         Execute(strKey, "DELETE FROM LON_tAcctCharges" & KeyFilter, "@BrID", strBrID, "@PrdID", strPrdID, "@AcctID", strAcctID)
         Dim strRet() As String = Execute(strKey, "DELETE FROM LCK_tInstEnt" & KeyFilter, "@BrID", strBrID, "@PrdID", strPrdID, "@AcctID", strAcctID)
-        Return NotFoundMessage({If(strRet(0) = "-1", "-1", "1"), ""}, strLang)
+        Return FailMessage({If(strRet(0) = "-1", "-1", "1"), ""}, "P019", strLang)
     End Function
 
     ''' <summary>"-1" and the customer's CusID, name (as AcctName) and DOB; "0" when the customer is unknown.</summary>

@@ -52,9 +52,7 @@ Public Class DAL_LCKRenwCls
 
     ''' <summary>Withdraws a renewal or closure that waits for approval: "-1", else "0" and V099.</summary>
     Public Function FnDelRenwCls(ByVal strKey As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strOprtn As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strLang As String) As String()
-        Dim strRet() As String = Execute(strKey, "UPDATE LCK_tInstEnt SET SendToEdit = 'N'" & KeyFilter & " AND SendToEdit = 'Y'", "@BrID", strBrID, "@PrdID", strPrdID, "@AcctID", strAcctID)
-        If strRet(0) = "-1" Then Return strRet
-        Return {"0", New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage().FuncAppendMessage("", "V099", "PROCESS", New WELNONOFRW.FRW.TTDeveloper.StrManip().FNReadResource("V099", strLang, "MSG"), "")}
+        Return FailMessage(Execute(strKey, "UPDATE LCK_tInstEnt SET SendToEdit = 'N'" & KeyFilter & " AND SendToEdit = 'Y'", "@BrID", strBrID, "@PrdID", strPrdID, "@AcctID", strAcctID), "V099", strLang)
     End Function
 
     Private Function Find(ByVal strKey As String, ByVal strColsFrom As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()

@@ -23,13 +23,13 @@ Public Class DAL_LckOperations
 
     ''' <summary>"-1" and the operation; else "1" and P019.</summary>
     Public Function FnViewOperations(ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strLckOprId As String, ByVal strKey As String, ByVal strLang As String) As String()
-        Return NotFoundMessage(Find(strKey, Fields, strBrID, strPrdID, strAcctID, strLckOprId), strLang)
+        Return FailMessage(Find(strKey, Fields, strBrID, strPrdID, strAcctID, strLckOprId), "P019", strLang)
     End Function
 
     ''' <summary>"-1" and the history row with that HDU_PK_ID; else "1" and P019.</summary>
     Public Function FnGetHist(ByVal strKey As String, ByVal strPKID As String, ByVal strLang As String) As String()
         Dim dt As DataTable = SelectRows(strKey, Table, "SELECT " & Fields & " FROM LCK_tOperations_H WHERE HDU_PK_ID = @PKID", "@PKID", strPKID)
-        Return NotFoundMessage({If(dt.Rows.Count > 0, "-1", "1"), TableXML(dt)}, strLang)
+        Return FailMessage({If(dt.Rows.Count > 0, "-1", "1"), TableXML(dt)}, "P019", strLang)
     End Function
 
     ''' <summary>Inserts the operation with the flags given, and a history row when intHist is 1.</summary>
