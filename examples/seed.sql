@@ -12,5 +12,5 @@ INSERT INTO SYS_tMenu VALUES ('LCKACCC', 'Locker accounts (checked)', 'LCK01', '
 -- An approved account that expires 14-01-2027 (its number taken in the account sequence), and the renewal menu with a checker.
 INSERT INTO LCK_tInstEnt (BrID, PrdID, AcctID, CusID, AcctName, OpeningDt, TennureMonths, ExpiryDt, AccStatus, AcctLevelAdd, Approve, SendToEdit, Reject)
     VALUES ('001', 'LCK01', '9', 'C001', 'A Holder', '15-01-2026', '12', '14-01-2027', 'Open', 'N', 'Y', 'N', 'N');
-INSERT INTO FRW_tSeq VALUES ('LCKACC', '001', 9);
+INSERT INTO FRW_tSeq VALUES ('LCKACC', 9);
 INSERT INTO SYS_tMenu VALUES ('LCKRNWC', 'Locker renewal or closure (checked)', 'LCK01', 'Y');

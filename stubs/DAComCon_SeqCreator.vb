@@ -1,5 +1,5 @@
-' Stands in for the maker's framework (TTSeqCreator), which can't be had: a counter per purpose
-' and branch in FRW_tSeq, on the key's connection where one is open, else on its own.
+' Stands in for the maker's framework (TTSeqCreator), which can't be had: a counter per purpose,
+' shared by all branches, in FRW_tSeq, on the key's connection where one is open, else on its own.
 Imports TTDataAccess.FRW.TTDataAccess
 Imports UnAuth = WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
 
@@ -9,7 +9,7 @@ Namespace WELNONOFRW.FRW.TTSeqCreator
 
         ''' <summary>The next free value, as XML with a Value column; takes nothing.</summary>
         Public Function GetNextValue(ByVal strKey As String, ByVal strPurpose As String, ByVal strBrID As String) As String
-            Return OnConnection(strKey, Function() SeqXML(NextFree(strKey, strPurpose, strBrID), "0"))
+            Return OnConnection(strKey, Function() SeqXML(NextFree(strKey, strPurpose), "0"))
         End Function
 
         ''' <summary>
@@ -19,9 +19,9 @@ Namespace WELNONOFRW.FRW.TTSeqCreator
         Public Function SetNextValue(ByVal strKey As String, ByVal strValue As String, ByVal strPurpose As String, ByVal strX As String, ByVal strBrID As String) As String
             Return OnConnection(strKey,
                 Function()
-                    Dim lngNext As Long = NextFree(strKey, strPurpose, strBrID)
-                    UnAuth.Execute(strKey, "INSERT INTO FRW_tSeq (Purpose, BrID, LastValue) VALUES (@Purpose, @BrID, @Value) ON CONFLICT (Purpose, BrID) DO UPDATE SET LastValue = @Value",
-                                   "@Purpose", strPurpose, "@BrID", strBrID, "@Value", lngNext)
+                    Dim lngNext As Long = NextFree(strKey, strPurpose)
+                    UnAuth.Execute(strKey, "INSERT INTO FRW_tSeq (Purpose, LastValue) VALUES (@Purpose, @Value) ON CONFLICT (Purpose) DO UPDATE SET LastValue = @Value",
+                                   "@Purpose", strPurpose, "@Value", lngNext)
                     Return SeqXML(lngNext, If(strValue = lngNext.ToString(), "0", "1"))
                 End Function)
         End Function
@@ -35,8 +35,8 @@ Namespace WELNONOFRW.FRW.TTSeqCreator
             End Try
         End Function
 
-        Private Function NextFree(ByVal strKey As String, ByVal strPurpose As String, ByVal strBrID As String) As Long
-            Dim dt As DataTable = objTxn.FuncGetTable(strKey, "SEQ", "SELECT LastValue FROM FRW_tSeq WHERE Purpose = @Purpose AND BrID = @BrID", "@Purpose", strPurpose, "@BrID", strBrID)
+        Private Function NextFree(ByVal strKey As String, ByVal strPurpose As String) As Long
+            Dim dt As DataTable = objTxn.FuncGetTable(strKey, "SEQ", "SELECT LastValue FROM FRW_tSeq WHERE Purpose = @Purpose", "@Purpose", strPurpose)
             Return If(dt.Rows.Count = 0, 1, CLng(dt.Rows(0)("LastValue")) + 1)
         End Function
 

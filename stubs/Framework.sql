@@ -20,10 +20,8 @@ CREATE TABLE IF NOT EXISTS FRW_tDraft (
     ScrXML TEXT NOT NULL
 );
 CREATE TABLE IF NOT EXISTS FRW_tSeq (
-    Purpose TEXT NOT NULL,
-    BrID TEXT NOT NULL,
-    LastValue INTEGER NOT NULL,
-    PRIMARY KEY (Purpose, BrID)
+    Purpose TEXT NOT NULL PRIMARY KEY,
+    LastValue INTEGER NOT NULL
 );
 -- Addresses, keyed by PURPOSE ("CUS" a customer, "LCKACCT" an account), ID, SUBID and ADDTYPE.
 CREATE TABLE IF NOT EXISTS SAM_tAddDetl (

@@ -37,7 +37,7 @@ Public Class LckTypeEntTests
         Assert.Equal("-1", ret(0))
         Assert.Equal("P020", Codes(ret(1)))
         Assert.Equal("Y|N|Auto", Exec("SELECT Approve || '|' || SendToEdit || '|' || LstApprvdBy FROM LCK_tTypeEnt WHERE LckTypeID = '1'"))
-        Assert.Equal("2", Value(scr.FnFetchFrmDB(KeyRequest("LCKTYP", "N", ""))(1), "LCK_tTypeEnt", "LckTypeID"))
+        Assert.Equal("2", Value(scr.FnFetchFrmDB(KeyRequest("LCKTYP", "N", "", strBr:="002"))(1), "LCK_tTypeEnt", "LckTypeID"))
     End Sub
 
     <Fact>
@@ -96,7 +96,7 @@ Public Class LckTypeEntTests
         Assert.Equal("-1", ret(0))
         Assert.Equal("20", Value(ret(1), "LCK_tTypeEnt", "SecPercentUBound"))
         Assert.Equal("P001", Codes(scr.FnSetToDB(TypeRequest("LCKTYP", "MC", "1", "60", strUsr:="MAKER2"), "N")(1)))
-        Assert.Equal("60|MAKER2|Y", Exec("SELECT SecPercentUBound || '|' || LstModBy || '|' || Approve FROM LCK_tTypeEnt WHERE LckTypeID = '1'"))
+        Assert.Equal("60|MAKER2|Y|N", Exec("SELECT SecPercentUBound || '|' || LstModBy || '|' || Approve || '|' || SendToEdit FROM LCK_tTypeEnt WHERE LckTypeID = '1'"))
     End Sub
 
     <Fact>

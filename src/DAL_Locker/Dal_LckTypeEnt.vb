@@ -47,7 +47,7 @@ Public Class Dal_LckTypeEnt
         If strMode = "MC" AndAlso New TTUnAuthorized().FnChkApprv(strKey, strMnuID)(0) = "1" Then
             Return UpdateRow(strKey, Table, "", "LckTypeID", row, "SendToEdit", strEdit, "LstModBy", strUsrID, "LstModDt", strDtTime)
         End If
-        Dim lstFlags As New List(Of Object) From {"Approve", "Y", "SendToEdit", strEdit, "Reject", "N"}
+        Dim lstFlags As New List(Of Object) From {"Approve", "Y", "SendToEdit", "N", "Reject", "N"}
         For Each kv In Stamps.Where(Function(s) row.Table.Columns.Contains(s.Key))
             lstFlags.AddRange({kv.Value, row(kv.Key)})
         Next
