@@ -29,6 +29,7 @@ Module Program
             Select Case arrSpec(0)
                 Case "FnRtnListItem" : arrArgs = {arrSpec(1), strXml}
                 Case "FnCallFrmUIEvent" : arrArgs = {strXml, arrSpec(1), arrSpec(2)}
+                Case "FnGenerateLOprID", "FnSetLOprID" : arrArgs = {arrSpec(1), arrSpec(2)}
                 Case Else : arrArgs = {strXml, False}
             End Select
             Dim objRet As Object = CallByName(objOM, arrSpec(0), CallType.Method, arrArgs)

@@ -134,6 +134,7 @@ Public Class LckOperationsTests
         Create(scr, "LCKOPR")
         Assert.Equal("P002", Codes(scr.FnDeleteFrmDB(OprRequest("LCKOPR", "D", "1"))(1)))
         Assert.Equal("0", Exec("SELECT COUNT(*) FROM LCK_tOperations"))
+        Assert.Equal("V099", Codes(scr.FnDeleteFrmDB(OprRequest("LCKOPR", "D", "1"))(1)))
     End Sub
 
     <Fact>

@@ -57,7 +57,7 @@ Public Class DAL_LckOperations
     End Function
 
     Public Function FnDelLockerOperations(ByVal strKey As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strOprtn As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strLckOprId As String, ByVal strLang As String) As String()
-        Return Execute(strKey, "DELETE FROM LCK_tOperations" & KeyFilter, "@BrID", strBrID, "@PrdID", strPrdID, "@AcctID", strAcctID, "@LckOprId", strLckOprId)
+        Return FailMessage(Execute(strKey, "DELETE FROM LCK_tOperations" & KeyFilter, "@BrID", strBrID, "@PrdID", strPrdID, "@AcctID", strAcctID, "@LckOprId", strLckOprId), "V099", strLang)
     End Function
 
     Private Function Find(ByVal strKey As String, ByVal strCols As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strLckOprId As String) As String()
