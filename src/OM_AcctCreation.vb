@@ -594,6 +594,7 @@ Public Class OM_AcctCreation
             Dim StrRejRet() As String
             Dim strApprdByApprove As String
             strApprdByApprove = "-1"
+            dsadd = New DataSet
 
             FnAssgnEvToStr(strXml, ColnEntVar, Ds)
 
@@ -729,9 +730,8 @@ Public Class OM_AcctCreation
                                 ' A single ITEMDET row is reused for every address. Its columns
                                 ' are added only on the first pass, each pass overwrites that row
                                 ' with the next address, and each pass is serialised as its own
-                                ' fragment. dsadd is a class field, so Tables.Add("ITEMDET")
-                                ' requires that it does not already hold an ITEMDET table, because
-                                ' DataTableCollection.Add throws on a duplicate name.
+                                ' fragment. dsadd is made anew at each save, so it holds no
+                                ' ITEMDET table before this one.
                                 For count = 0 To dsAddRef.Tables(0).Rows.Count - 1
                                     For j = 0 To dsAddRef.Tables(0).Columns.Count - 1
                                         If count = 0 Then
@@ -931,8 +931,6 @@ Public Class OM_AcctCreation
                                 straddxml = objTDll.FnXMLInEltFrmt(dsAddRef)
                                 dsAddRef = objTDll.FnXMLToDS(straddxml, "")
                                 dsadd.Tables.Add("ITEMDET")
-                                dradd = dsadd.Tables("ITEMDET").NewRow
-                                dsadd.Tables("ITEMDET").Rows.Add(dradd)
                                 stradd = ""
                                 For count = 0 To dsAddRef.Tables(0).Rows.Count - 1
                                     For j = 0 To dsAddRef.Tables(0).Columns.Count - 1

@@ -28,9 +28,9 @@ Public Class AcctCreationTests
         Return Value(scr.FnCallFrmUIEvent(AcctRequest("LCKACC", "N", "1", strAcctLevelAdd:="Y", strAddress:=strAddress), "CHKAcctLevelAdd", "CheckedChanged")(1), "SAM_tAddDetl", "ADDRESS")
     End Function
 
-    ''' <summary>N then NC on a new screen; answers NC's reply.</summary>
-    Private Shared Function Create(ByVal strMnu As String, Optional ByVal strAcctLevelAdd As String = "N") As String()
-        Dim scr As OM_AcctCreation = Open(strMnu)
+    ''' <summary>N then NC on the screen given, else on a new one; answers NC's reply.</summary>
+    Private Shared Function Create(ByVal strMnu As String, Optional ByVal strAcctLevelAdd As String = "N", Optional ByVal scr As OM_AcctCreation = Nothing) As String()
+        If scr Is Nothing Then scr = Open(strMnu)
         Dim strID As String = Value(scr.FnFetchFrmDB(AcctRequest(strMnu, "N", ""))(1), "LCK_tInstEnt", "AcctID")
         Dim strAddress As String = If(strAcctLevelAdd = "Y", AccountAddress(scr), "")
         Return scr.FnSetToDB(AcctRequest(strMnu, "NC", strID, strAcctLevelAdd:=strAcctLevelAdd, strAddress:=strAddress, strChargeId:="C1|C2"), "N")
@@ -83,9 +83,12 @@ Public Class AcctCreationTests
 
     <Fact>
     Public Sub A4_CreateWithoutCheckerStoresTheAccountChargesAndItsAddress()
-        Dim ret() As String = Create("LCKACC", "Y")
+        Dim scr As OM_AcctCreation = Open("LCKACC")
+        Dim ret() As String = Create("LCKACC", "Y", scr)
         Assert.Equal("-1", ret(0))
         Assert.Equal("P020", Codes(ret(1)))
+        Assert.Equal("P020", Codes(Create("LCKACC", "Y", scr)(1)))
+        Assert.Equal("1 High Street", Exec("SELECT ADDRESS1 FROM SAM_tAddDetl WHERE PURPOSE = 'LCKACCT' AND ID = '001|LCK01|2'"))
         Assert.Equal("Y|AUTO|Y", Stored("Approve || '|' || LstApprvdBy || '|' || AcctLevelAdd"))
         Assert.Equal("C1|C2", Exec("SELECT GROUP_CONCAT(ChargeId, '|') FROM LON_tAcctCharges WHERE AcctID = '1' AND Approve = 'Y'"))
         Assert.Equal("1 High Street|Y", Exec("SELECT ADDRESS1 || '|' || APPROVE FROM SAM_tAddDetl WHERE PURPOSE = 'LCKACCT' AND ID = '001|LCK01|1'"))
@@ -130,17 +133,18 @@ Public Class AcctCreationTests
 
     <Fact>
     Public Sub A6_ModifyLoadsTheAccountAndStoresTheChange()
-        Create("LCKACC")
+        Create("LCKACC", "Y")
         Dim scr As OM_AcctCreation = Open("LCKACC")
         Dim ret() As String = scr.FnFetchFrmDB(AcctRequest("LCKACC", "M", "1", "", strExpiry:=""))
         Assert.Equal("-1", ret(0))
         Assert.Equal({"C001", "14-01-2027", "01-01-1980", "C1|C2"}, {Value(ret(1), "LCK_tInstEnt", "CusID"), Value(ret(1), "LCK_tInstEnt", "ExpiryDt"), Value(ret(1), "CUS_tCusMst", "DOB"), Value(ret(1), "LON_tAcctCharges", "ChargeId")})
-        Assert.Contains("1 High Street", Value(ret(1), "SAM_tAddDetl", "Address"))
+        Dim strAddress As String = Value(ret(1), "SAM_tAddDetl", "Address")
+        Assert.Contains("1 High Street", strAddress)
         Assert.Equal("P001", Codes(scr.FnSetToDB(AcctRequest("LCKACC", "MC", "1", strExpiry:="20-01-2027", strChargeId:="C1"), "N")(1)))
         Assert.Equal("20-01-2027|MAKER1|C1", Stored("ExpiryDt || '|' || LstModBy || '|' || (SELECT GROUP_CONCAT(ChargeId) FROM LON_tAcctCharges)"))
 
-        Assert.Equal("P001", Codes(Open("LCKACCC").FnSetToDB(AcctRequest("LCKACCC", "MC", "1", strExpiry:="25-01-2027"), "N")(1)))
-        Assert.Equal("20-01-2027|Y|1", Stored("ExpiryDt || '|' || SendToEdit || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth)"))
+        Assert.Equal("P001", Codes(Open("LCKACCC").FnSetToDB(AcctRequest("LCKACCC", "MC", "1", strAcctLevelAdd:="Y", strAddress:=strAddress, strExpiry:="25-01-2027"), "N")(1)))
+        Assert.Equal("20-01-2027|Y|1|1", Stored("ExpiryDt || '|' || SendToEdit || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth) || '|' || (SELECT COUNT(*) FROM SAM_tAddDetl WHERE PURPOSE = 'LCKACCT')"))
         Assert.Equal("25-01-2027", Value(Open("LCKACCC").FnFetchFrmDB(AcctRequest("LCKACCC", "M", "1", strExpiry:=""))(1), "LCK_tInstEnt", "ExpiryDt"))
         Assert.Equal("1", Open("LCKACC").FnFetchFrmDB(AcctRequest("LCKACC", "M", "7"))(0))
     End Sub
