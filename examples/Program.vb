@@ -30,6 +30,10 @@ Module Program
                 Case "FnRtnListItem" : arrArgs = {arrSpec(1), strXml}
                 Case "FnCallFrmUIEvent" : arrArgs = {strXml, arrSpec(1), arrSpec(2)}
                 Case "FnGenerateLOprID", "FnSetLOprID" : arrArgs = {arrSpec(1), arrSpec(2)}
+                Case "FnTaskGroup"
+                    Dim dsTask As New DataSet
+                    Call New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage().FuncGetXMLString(strXml, Nothing, dsTask, "", objOM.ScrXmlSchema)
+                    arrArgs = {dsTask, arrSpec(1)}.Concat(arrSpec.Skip(2).Select(Function(f) CObj(CChar(f)))).ToArray()
                 Case Else : arrArgs = {strXml, False}
             End Select
             Dim objRet As Object = CallByName(objOM, arrSpec(0), CallType.Method, arrArgs)
@@ -38,7 +42,7 @@ Module Program
                 Console.WriteLine("status: " & objRet(0))
                 Console.WriteLine(objRet(1))
             Else
-                Console.WriteLine(objRet)
+                Console.WriteLine(If(TypeOf arrArgs(0) Is DataSet, CType(arrArgs(0), DataSet).GetXml(), objRet))
             End If
             i += 2
         End While

@@ -222,6 +222,7 @@ Public Class OM_LCKRenwCls
                         dsscr.Tables("TBLCONTROL").Rows(0).Item("BusnsDate") = strbusndate
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P009", "PROCESS", objTheDll.FNReadResource("P009", "en-US", "MSG"), "")
                         StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsscr, StrErrMsg)
+                        Return StrRet
                     ElseIf Not StrRet(0) = "0" Then
                         dsTxnDetls = objTheDll.FnXMLToDS(StrRet(1), "")
                         Dim dtUnauth As DataTable
@@ -280,7 +281,7 @@ Public Class OM_LCKRenwCls
                             objsys.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, stropbrid, "Y", "N")
                             Dim dsRecSts As New DataSet
                             StrLclRet = objdal.FnFetchRecStatus(strUnqID, Strbrid, strprdid, stracctid)
-                            If StrLclRet(0) = "1" Then
+                            If StrLclRet(0) = "-1" Then
                                 dsRecSts = objTheDll.FnXMLToDS(StrLclRet(1), "")
                                 objBSGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", CStr(dsRecSts.Tables(0).Rows(0).Item("SendToEdit")))
                                 objBSGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", CStr(dsRecSts.Tables(0).Rows(0).Item("LstModBy")))
@@ -319,7 +320,7 @@ Public Class OM_LCKRenwCls
                     strprdid = dsTxn.Tables(0).Rows(0).Item("PrdID")
                     Dim dsRecSts As New DataSet
                     StrLclRet = objdal.FnFetchRecStatus(strUnqID, Strbrid, strprdid, stracctid)
-                    If StrLclRet(0) = "1" Then
+                    If StrLclRet(0) = "-1" Then
                         dsRecSts = objTheDll.FnXMLToDS(StrLclRet(1), "")
                         objBSGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", CStr(dsRecSts.Tables(0).Rows(0).Item("SendToEdit")))
                         objBSGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", CStr(dsRecSts.Tables(0).Rows(0).Item("LstModBy")))
@@ -559,6 +560,9 @@ Public Class OM_LCKRenwCls
                         StrLclRet(1) = StrErrMsg
 
 
+                    Else
+                        Resutlstatus = "0"
+                        StrLclRet(1) = StrRetval(1)
                     End If
 
                     StrErrMsg = StrLclRet(1)

@@ -55,9 +55,12 @@ Public Class LCKRenwClsTests
 
     <Fact>
     Public Sub R4_SaveWithoutCheckerRenewsTheAccount()
-        Dim ret() As String = Renew(Screen(), "LCKRNW")
+        Dim ret() As String = Screen().FnSetToDB(RenwRequest("LCKRNW", "MC", "Renewal", "14-01-2027", "01-01-2027"), "N")
+        Assert.Equal({"0", "V002"}, {ret(0), Codes(ret(1))})
+        ret = Renew(Screen(), "LCKRNW")
         Assert.Equal({"-1", "P001"}, {ret(0), Codes(ret(1))})
         Assert.Equal("Renewal|14-01-2027|13-01-2028|N", Stored())
+        Assert.Equal("MAKER1", Entity(Screen().FnFetchFrmDB(RenwRequest("LCKRNW", "M"))(1), "evModifiedBy"))
     End Sub
 
     <Fact>
@@ -69,14 +72,16 @@ Public Class LCKRenwClsTests
         Assert.Equal("Open|15-01-2026|14-01-2027|Y", Stored())
         Assert.Equal("LCKACC,LCKRNWC", Exec("SELECT GROUP_CONCAT(MnuID) FROM (SELECT MnuID FROM FRW_tUnAuth WHERE ScrMVal = '001|LCK01|1' ORDER BY HDU_PK_ID)"))
         Assert.Equal("13-01-2028", Value(Screen().FnFetchFrmDB(RenwRequest("LCKRNWC", "M"))(1), "LCK_tInstEnt", "ExpiryDt"))
+        Exec("UPDATE FRW_tUnAuth SET BrID = '002'")
+        Assert.Equal("P009", Codes(Screen().FnFetchFrmDB(RenwRequest("LCKRNWC", "M"))(1)))
     End Sub
 
     <Fact>
     Public Sub R5_CheckerApprovesTheRenewalWithHistory()
         Renew(Screen(), "LCKRNWC")
         Dim scr As OM_LCKRenwCls = Screen()
-        Dim ret() As String = scr.FnFetchFrmDB(RenwRequest("LCKRNWC", "U", strPKID:=Exec("SELECT HDU_PK_ID FROM FRW_tUnAuth"), strUsr:="CHECKER1"))
-        Assert.Equal({"Renewal", "13-01-2028", "TSK_Renew"}, {Value(ret(1), "LCK_tInstEnt", "AccStatus"), Value(ret(1), "LCK_tInstEnt", "ExpiryDt"), Entity(ret(1), "evTASKNAME")})
+        Dim ret() As String = scr.FnFetchFrmDB(RenwRequest("LCKRNWC", "U", strAcctID:="", strPKID:=Exec("SELECT HDU_PK_ID FROM FRW_tUnAuth"), strUsr:="CHECKER1"))
+        Assert.Equal({"Renewal", "13-01-2028", "TSK_Renew", "MAKER1"}, {Value(ret(1), "LCK_tInstEnt", "AccStatus"), Value(ret(1), "LCK_tInstEnt", "ExpiryDt"), Entity(ret(1), "evTASKNAME"), Entity(ret(1), "evModifiedBy")})
         Assert.Equal("P003", Codes(scr.FnSetToDB(RenwRequest("LCKRNWC", "A", strUsr:="CHECKER1"), "N")(1)))
         Assert.Equal("Renewal|14-01-2027|13-01-2028|N", Stored())
         Assert.Equal("CHECKER1|1|0", Exec("SELECT LstApprvdBy || '|' || (SELECT COUNT(*) FROM LCK_tInstEnt_H) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth) FROM LCK_tInstEnt"))
