@@ -372,7 +372,7 @@ Public Class OM_LCKRenwCls
                         Else
                             StrRet(0) = "0"
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objTheDll.FNReadResource("P019", "en-US", "MSG"), "")
-                            StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
+                            StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                         End If
 
                     End If
@@ -429,7 +429,7 @@ Public Class OM_LCKRenwCls
                         Else
                             StrRet(0) = "0"
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objTheDll.FNReadResource("P019", "en-US", "MSG"), "")
-                            StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
+                            StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                         End If
                         Return StrRet
                     End If
@@ -544,18 +544,16 @@ Public Class OM_LCKRenwCls
                             End If
                         End If
 
+                        ' P001 reports a commit and E001 a rollback. Element 0 carries the outcome.
                         If Resutlstatus = "-1" Then
                             objDATxn.FuncCommitTransaction(strUnqID)
                             TxnFlag = False
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objTheDll.FNReadResource("P001", "en-US", "MSG"), "")
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTheDll.FNReadResource("E001", "en-US", "MSG"), "")
                         End If
-
-
-                        ' P001 is added on this path after either a commit or a rollback. Element
-                        ' 0 carries the outcome.
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objTheDll.FNReadResource("P001", "en-US", "MSG"), "")
 
                         StrLclRet(1) = StrErrMsg
 
@@ -610,6 +608,7 @@ Public Class OM_LCKRenwCls
 
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
+                            StrLclRet(0) = "0"
                         End If
                         If StrLclRet(0) = "-1" Then
                             StrAcMsg = "P003"
@@ -618,16 +617,19 @@ Public Class OM_LCKRenwCls
                         End If
 
                     Else
-                        ' Codes 2 to 5 from FnApprove only pick a message. No data is changed on
-                        ' these paths.
+                        ' Codes 2 to 5 from FnApprove only pick a message and answer failure. No
+                        ' data is changed on these paths.
+                        StrLclRet(0) = "0"
                         If strtemp(0) = "2" Then
-                            StrAcMsg = "P003"
+                            StrAcMsg = "P014"
                         ElseIf strtemp(0) = "3" Then
-                            StrAcMsg = "P009"
-                        ElseIf strtemp(0) = "4" Then
-                            StrAcMsg = "P010"
-                        ElseIf strtemp(0) = "5" Then
                             StrAcMsg = "P007"
+                        ElseIf strtemp(0) = "4" Then
+                            StrAcMsg = "V040"
+                        ElseIf strtemp(0) = "5" Then
+                            StrAcMsg = "P008"
+                        Else
+                            StrAcMsg = "E014"
                         End If
 
                     End If
@@ -635,8 +637,8 @@ Public Class OM_LCKRenwCls
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                     Return StrLclRet
                 Case "R"
-                    ' Reject writes the snapshot with flag "R". The transaction commits only when
-                    ' that write returns "-1".
+                    ' Reject removes the queue entry, then writes the snapshot with flag "R". The
+                    ' transaction commits only when both return "-1".
                     Dim RejFlag As String = "R"
                     Dim TxnCount As Integer = 0
                     objDATxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.dalReadCommitted)
@@ -644,7 +646,9 @@ Public Class OM_LCKRenwCls
                     StrLclRet = objuna.FnReject(strUnqID, strMnuID, strScrMVal, stropbrid)
                     ds = objTheDll.FnXMLToDS(strscreenxml, "")
                     strXML = objTheDll.FnDSToXML(ds)
-                    StrLclRet = objdal.FnUPDLckRenwCls(strMnuID, strUnqID, strXML, strDtTime, strUsrID, RejFlag, TxnCount, strOPRTN, strLang)
+                    If StrLclRet(0) = "-1" Then
+                        StrLclRet = objdal.FnUPDLckRenwCls(strMnuID, strUnqID, strXML, strDtTime, strUsrID, RejFlag, TxnCount, strOPRTN, strLang)
+                    End If
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objTheDll.FNReadResource("P004", "en-US", "MSG"), "")
                         StrLclRet(1) = StrErrMsg
@@ -659,6 +663,8 @@ Public Class OM_LCKRenwCls
                         End If
 
 
+                    Else
+                        StrRet(0) = "0"
                     End If
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                     StrRet(1) = StrLclRet(1)
@@ -703,14 +709,14 @@ Public Class OM_LCKRenwCls
 
                     ' Closure swaps the two dates. For example, ExpiryDt "X" with PrevExpDate "Y"
                     ' becomes ExpiryDt "Y" with PrevExpDate "X", so the value shown before the
-                    ' change is kept.
+                    ' change is kept. An empty ExpiryDt, as Renewal leaves it, keeps PrevExpDate.
                     If ds.Tables("LCK_tInstEnt").Rows(0).Item("AccStatus") = "Closure" Then
                         strDispFld = ds.Tables("LCK_tInstEnt").Rows(0).Item("ExpiryDt")
 
                         ds.Tables("LCK_tInstEnt").Rows(0).Item("ExpiryDt") = ds.Tables("TBLCONTROL").Rows(0).Item("PrevExpDate")
 
                         ds.Tables("TBLCONTROL").Rows(0).Item("PrevStatus") = ds.Tables("LCK_tInstEnt").Rows(0).Item("AccStatus")
-                        ds.Tables("TBLCONTROL").Rows(0).Item("PrevExpDate") = strDispFld
+                        If strDispFld <> "" Then ds.Tables("TBLCONTROL").Rows(0).Item("PrevExpDate") = strDispFld
                     Else
                         ' Any status other than Closure clears ExpiryDt, so it must be entered
                         ' again for the new period.
@@ -783,6 +789,7 @@ Public Class OM_LCKRenwCls
                     Else
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
             End Select
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)

@@ -57,6 +57,8 @@ Public Class LCKRenwClsTests
     Public Sub R4_SaveWithoutCheckerRenewsTheAccount()
         Dim ret() As String = Screen().FnSetToDB(RenwRequest("LCKRNW", "MC", "Renewal", "14-01-2027", "01-01-2027"), "N")
         Assert.Equal({"0", "V002"}, {ret(0), Codes(ret(1))})
+        ret = Screen().FnSetToDB(RenwRequest("LCKRNW", "MC", "Renewal", "14-01-2027", "13-01-2028", strAcctID:="7"), "N")
+        Assert.Equal({"0", "E001"}, {ret(0), Codes(ret(1))})
         ret = Renew(Screen(), "LCKRNW")
         Assert.Equal({"-1", "P001"}, {ret(0), Codes(ret(1))})
         Assert.Equal("Renewal|14-01-2027|13-01-2028|N", Stored())
@@ -85,10 +87,14 @@ Public Class LCKRenwClsTests
         Assert.Equal("P003", Codes(scr.FnSetToDB(RenwRequest("LCKRNWC", "A", strUsr:="CHECKER1"), "N")(1)))
         Assert.Equal("Renewal|14-01-2027|13-01-2028|N", Stored())
         Assert.Equal("CHECKER1|1|0", Exec("SELECT LstApprvdBy || '|' || (SELECT COUNT(*) FROM LCK_tInstEnt_H) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth) FROM LCK_tInstEnt"))
+        ret = scr.FnSetToDB(RenwRequest("LCKRNWC", "A", strUsr:="CHECKER1"), "N")
+        Assert.Equal({"0", "P014"}, {ret(0), Codes(ret(1))})
     End Sub
 
     <Fact>
     Public Sub R5_RejectRemovesTheEntryAndMarksTheAccount()
+        Assert.Equal("0", Screen().FnSetToDB(RenwRequest("LCKRNWC", "R", strUsr:="CHECKER1"), "N")(0))
+        Assert.Equal("N", Exec("SELECT Reject FROM LCK_tInstEnt"))
         Renew(Screen(), "LCKRNWC")
         Assert.Equal("P004", Codes(Screen().FnSetToDB(RenwRequest("LCKRNWC", "R", strUsr:="CHECKER1"), "N")(1)))
         Assert.Equal("Y|14-01-2027|0", Exec("SELECT Reject || '|' || ExpiryDt || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth) FROM LCK_tInstEnt"))
@@ -103,10 +109,16 @@ Public Class LCKRenwClsTests
         Assert.Equal({"13-01-2028", "Main Branch"}, {Value(ret(1), "LCK_tInstEnt", "ExpiryDt"), Value(ret(1), "LCK_tInstEnt", "DBrID")})
         ret = scr.FnFetchFrmDB(RenwRequest("LCKRNW", "H", strPKID:=Exec("SELECT HDU_PK_ID FROM LCK_tInstEnt_H")))
         Assert.Equal({"-1", "Renewal"}, {ret(0), Value(ret(1), "LCK_tInstEnt", "AccStatus")})
+        ret = scr.FnFetchFrmDB(RenwRequest("LCKRNW", "V", strAcctID:="7"))
+        Assert.Equal({"0", "P019", "7"}, {ret(0), Codes(ret(1)), Value(ret(1), "LCK_tInstEnt", "AcctID")})
+        ret = scr.FnFetchFrmDB(RenwRequest("LCKRNW", "H", strPKID:="99"))
+        Assert.Equal({"0", "P019", "1"}, {ret(0), Codes(ret(1)), Value(ret(1), "LCK_tInstEnt", "AcctID")})
     End Sub
 
     <Fact>
     Public Sub R7_DeleteWithdrawsAPendingRenewal()
+        Dim ret() As String = Screen().FnDeleteFrmDB(RenwRequest("LCKRNWC", "D"))
+        Assert.Equal({"0", "V099"}, {ret(0), Codes(ret(1))})
         Renew(Screen(), "LCKRNWC")
         Assert.Equal("P002", Codes(Screen().FnDeleteFrmDB(RenwRequest("LCKRNWC", "D"))(1)))
         Assert.Equal("Open|15-01-2026|14-01-2027|N|0", Exec("SELECT AccStatus || '|' || OpeningDt || '|' || ExpiryDt || '|' || SendToEdit || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth) FROM LCK_tInstEnt"))

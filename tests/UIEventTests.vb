@@ -51,6 +51,13 @@ Public Class UIEventTests
         Assert.Equal("14-01-2027", Value(ret(1), "LCK_tInstEnt", "ExpiryDt"))
         Assert.Equal("20-02-2026", Value(ret(1), "TBLCONTROL", "PrevExpDate"))
 
+        ' Renewal, Closure and Renewal again, each on the screen the last event answered.
+        ret = scr.FnCallFrmUIEvent(RenewalRequest("Renewal"), "CBOAccStatus", "SelectedIndexChanged")
+        ret = scr.FnCallFrmUIEvent(ret(1).Replace(">Renewal<", ">Closure<"), "CBOAccStatus", "SelectedIndexChanged")
+        Assert.Equal({"14-01-2027", "14-01-2027"}, {Value(ret(1), "LCK_tInstEnt", "ExpiryDt"), Value(ret(1), "TBLCONTROL", "PrevExpDate")})
+        ret = scr.FnCallFrmUIEvent(ret(1).Replace(">Closure<", ">Renewal<"), "CBOAccStatus", "SelectedIndexChanged")
+        Assert.Equal({"14-01-2027", ""}, {Value(ret(1), "LCK_tInstEnt", "OpeningDt"), Value(ret(1), "LCK_tInstEnt", "ExpiryDt")})
+
         ret = scr.FnCallFrmUIEvent(RenewalRequest("Closure"), "btnHidden", "Click")
         Assert.Equal("-1", ret(0))
         Assert.Equal("20-02-2026", Value(ret(1), "LCK_tInstEnt", "ExpiryDt"))
