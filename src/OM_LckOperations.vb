@@ -485,6 +485,7 @@ Public Class OM_LckOperations
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
 
                     Else
@@ -492,8 +493,8 @@ Public Class OM_LckOperations
                     End If
 
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
-                    ' The caller gets StrLclRet, whose status is that of the last call made in
-                    ' this branch.
+                    ' The caller gets StrLclRet: the validation's status when it failed, "0" after
+                    ' a rollback, else that of the last call made in this branch, "-1".
                     Return StrLclRet
 
                 Case "MC"
@@ -587,16 +588,17 @@ Public Class OM_LckOperations
 
                             End If
                         End If
+                        ' P001 reports a commit, and E001 with status "0" a rollback.
                         If (strretval = "-1") Then
                             objDATxn.FuncCommitTransaction(strUnqID)
                             TxnFlag = False
-
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strlang, "MSG"), "")
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
+                            StrRet(0) = "0"
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strlang, "MSG"), "")
                         End If
-                        ' P001 is appended whether the transaction committed or rolled back.
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strlang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
                     Else
                         StrErrMsg = resbol(1)
@@ -615,6 +617,8 @@ Public Class OM_LckOperations
                     ' Status "1" means FnApprove returned the queued record, with the record XML
                     ' in its first cell. Codes 2 to 5 only pick a message and run no commit or
                     ' rollback here. TxnFlag stays True, so Finally rolls the transaction back.
+                    ' Only a commit answers "-1".
+                    StrRet(0) = "0"
                     If (strchkapp(0) = "1") Then
                         dsOM = objthedll.FnXMLToDS(strchkapp(1), "")
                         ds1 = objthedll.FnXMLToDS(dsOM.Tables(0).Rows(0)(0), "")
@@ -637,13 +641,15 @@ Public Class OM_LckOperations
                             msgid = "E001"
                         End If
                         ' The record update and the queue deletion commit together or not at all.
-                        ' P003 or E001 reflects only the queue deletion.
+                        ' A rollback gives E001.
                         If StrLclRet(0) = "-1" And retvalun(0) = "-1" Then
                             objDATxn.FuncCommitTransaction(strUnqID)
                             TxnFlag = False
+                            StrRet(0) = "-1"
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
+                            msgid = "E001"
                         End If
                     ElseIf (strchkapp(0) = "2") Then
                         msgid = "P014"
@@ -746,7 +752,7 @@ Public Class OM_LckOperations
                     Else
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strlang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
-                        StrLclRet(0) = "0"
+                        StrRet(0) = "0"
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
@@ -973,6 +979,7 @@ Public Class OM_LckOperations
                     Else
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
 
             End Select

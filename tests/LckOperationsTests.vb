@@ -92,6 +92,8 @@ Public Class LckOperationsTests
         Assert.Equal("A Holder", Value(scr.FnFetchFrmDB(OprRequest("LCKOPR", "M", "1", ""))(1), "LCK_tOperations", "VisitorName"))
         Assert.Equal("P001", Codes(scr.FnSetToDB(OprRequest("LCKOPR", "MC", "1", "C Holder"), "N")(1)))
         Assert.Equal("C Holder|Y|MAKER1", Stored("VisitorName || '|' || Approve || '|' || LstModBy"))
+        Dim ret() As String = scr.FnSetToDB(OprRequest("LCKOPR", "MC", "7", "C Holder"), "N")
+        Assert.Equal({"0", "E001"}, {ret(0), Codes(ret(1))})
     End Sub
 
     <Fact>
@@ -109,12 +111,16 @@ Public Class LckOperationsTests
         Create(scr, "LCKOPRC")
         Dim ret() As String = scr.FnFetchFrmDB(OprRequest("LCKOPRC", "U", "", "", Exec("SELECT HDU_PK_ID FROM FRW_tUnAuth"), "CHECKER1"))
         Assert.Equal("A Holder", Value(ret(1), "LCK_tOperations", "VisitorName"))
+        ret = scr.FnSetToDB(OprRequest("LCKOPRC", "A", "1"), "N")
+        Assert.Equal({"0", "P007"}, {ret(0), Codes(ret(1))})
         Assert.Equal("P003", Codes(scr.FnSetToDB(OprRequest("LCKOPRC", "A", "1", strUsr:="CHECKER1"), "N")(1)))
         Assert.Equal("Y|CHECKER1|1|0", Stored("Approve || '|' || LstApprvdBy || '|' || (SELECT COUNT(*) FROM LCK_tOperations_H) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth)"))
 
         scr.FnSetToDB(OprRequest("LCKOPRC", "MC", "1", "C Holder"), "N")
         Assert.Equal("P004", Codes(scr.FnSetToDB(OprRequest("LCKOPRC", "R", "1", strUsr:="CHECKER1"), "N")(1)))
         Assert.Equal("A Holder|Y|0", Stored("VisitorName || '|' || Reject || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth)"))
+        ret = scr.FnSetToDB(OprRequest("LCKOPRC", "R", "1", strUsr:="CHECKER1"), "N")
+        Assert.Equal({"0", "E001"}, {ret(0), Codes(ret(1))})
     End Sub
 
     <Fact>
@@ -134,7 +140,8 @@ Public Class LckOperationsTests
         Create(scr, "LCKOPR")
         Assert.Equal("P002", Codes(scr.FnDeleteFrmDB(OprRequest("LCKOPR", "D", "1"))(1)))
         Assert.Equal("0", Exec("SELECT COUNT(*) FROM LCK_tOperations"))
-        Assert.Equal("V099", Codes(scr.FnDeleteFrmDB(OprRequest("LCKOPR", "D", "1"))(1)))
+        Dim ret() As String = scr.FnDeleteFrmDB(OprRequest("LCKOPR", "D", "1"))
+        Assert.Equal({"0", "V099"}, {ret(0), Codes(ret(1))})
     End Sub
 
     <Fact>
