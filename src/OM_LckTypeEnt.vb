@@ -299,9 +299,8 @@ Public Class OM_LckTypeEnt
             ' StrRecCnt stays "-1" while every step succeeds. Any step that returns something
             ' other than "-1" sets it to "0", and the commit below then becomes a rollback.
             StrRecCnt = "-1"
-            ' In the MC, A and R branches nothing assigns StrRet(0) again, so it keeps this "-1".
-            ' For those modes the caller learns the outcome only from the messages in the response
-            ' XML.
+            ' The MC, A and R branches set StrRet(0) to another value when they refuse the request
+            ' or roll back; otherwise it keeps this "-1".
             StrRet(0) = "-1"
             Call FnAssgnEvToStr(XMLStr, colnEntVar, dsobj)
 
@@ -426,6 +425,7 @@ Public Class OM_LckTypeEnt
                             objdatxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
 
                     ElseIf StrLclRet(0) = "1" Then
@@ -444,8 +444,9 @@ Public Class OM_LckTypeEnt
                         End If
                     End If
                     ' This branch returns StrLclRet, not StrRet. Its first element is the status
-                    ' of the last call made above, not the commit outcome stored in StrRet(0). Its
-                    ' second element is the response XML built from dsobj.
+                    ' of the validation when it refused, "0" after a rollback, else that of the
+                    ' last call made above, "-1". Its second element is the response XML built
+                    ' from dsobj.
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     Return StrLclRet
 
@@ -497,16 +498,17 @@ Public Class OM_LckTypeEnt
                                 End If
                             End If
                         End If
+                        ' P001 reports a commit, and E001 with status "0" a rollback.
                         If StrRecCnt = "-1" Then
                             objdatxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
                         Else
                             objdatxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strLang, "MSG"), "")
                         End If
-
-                        ' P001 is appended whether the transaction committed or rolled back.
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
                     ElseIf StrChkRet(0) = "-1" Then
                         StrMsgParam = clsXMLMessage.FnReadCaption(_ScrXmlCaption, "LCK_tTypeEnt", "LckTypeID")
@@ -514,10 +516,11 @@ Public Class OM_LckTypeEnt
                         Dim StrMsgParamval As String
                         StrMsgParamval = clsXMLMessage.FnAssgnMsgParam(StrMsgParam, strerrmsg1)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", StrMsgParamval, "")
-                        StrLclRet(0) = "1"
+                        StrRet(0) = "1"
                     Else
                         StrErrMsg = StrChkRet(1)
                         StrLclRet(1) = StrErrMsg
+                        StrRet(0) = "0"
                     End If
 
                 Case "A"
@@ -529,7 +532,7 @@ Public Class OM_LckTypeEnt
                     TxnFlag = True
                     ' FnApprove returns "1" together with the pending record. Code "2" maps to
                     ' P014 and is committed because StrLclRet(0) is forced to "-1". Codes "3", "4"
-                    ' and "5" map to P007, V040 and P008.
+                    ' and "5" map to P007, V040 and P008, any other to E014, and roll back.
                     StrApprvRet = objuna.FnApprove(strunqid, strMnuID, strScrMVal, stropbrid, strUsrID, strDtTime)
 
                     If StrApprvRet(0) = "1" Then
@@ -562,6 +565,7 @@ Public Class OM_LckTypeEnt
                             StrMsgCode = "E014"
                         End If
                     Else
+                        StrLclRet(0) = "0"
                         If StrApprvRet(0) = "2" Then
                             StrMsgCode = "P014"
                             StrLclRet(0) = "-1"
@@ -571,6 +575,8 @@ Public Class OM_LckTypeEnt
                             StrMsgCode = "V040"
                         ElseIf StrApprvRet(0) = "5" Then
                             StrMsgCode = "P008"
+                        Else
+                            StrMsgCode = "E014"
                         End If
                     End If
                     If StrLclRet(0) = "-1" Then
@@ -579,6 +585,7 @@ Public Class OM_LckTypeEnt
                     Else
                         objdatxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, StrMsgCode, "PROCESS", objthedll.FNReadResource(StrMsgCode, strLang, "MSG"), "")
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
@@ -663,6 +670,7 @@ Public Class OM_LckTypeEnt
                     Else
                         objdatxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
             End Select
             ' Whatever XML a branch built, the response is rebuilt here from dsobj with every
@@ -672,7 +680,7 @@ Public Class OM_LckTypeEnt
 
             Return StrRet
         Catch ex As Exception
-
+            Throw
         Finally
             ' TxnFlag is still True only when an exception escaped between begin and commit or
             ' rollback. The open transaction is rolled back here before the connection closes.
@@ -683,8 +691,8 @@ Public Class OM_LckTypeEnt
         End Try
     End Function
     ''' <summary>
-    ''' Deletes a locker type in mode "D" only. StrRet(0) is always "-1" here. Whether the delete
-    ''' happened is shown by P002, V099 or the error text from FnDelLckTyp.
+    ''' Deletes a locker type in mode "D" only. StrRet(0) is "-1" unless the delete rolls back,
+    ''' when it is "0". P002, V099 or the error text from FnDelLckTyp tells what happened.
     ''' </summary>
     Public Function FnDeleteFrmDB(ByVal strXML As String, Optional ByVal blnAllowOverride As Boolean = False)
         Dim StrValue As String
@@ -745,6 +753,7 @@ Public Class OM_LckTypeEnt
                     Else
                         objdatxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
             End Select
 

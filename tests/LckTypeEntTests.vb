@@ -71,6 +71,10 @@ Public Class LckTypeEntTests
         Assert.Equal("SecPercentUBound", XElement.Parse(ret(1)).Element("ERRMSG").Element("MSG").Attribute("CTRL").Value)
         Assert.Equal("TSK_ENB", Entity(ret(1), "evTASKNAME"))
         Assert.Equal("1", Exec("SELECT COUNT(*) FROM LCK_tTypeEnt"))
+        ' A data call that fails reaches the caller, and the transaction is rolled back.
+        Exec("DROP TABLE LCK_tTypeEnt_H")
+        Assert.ThrowsAny(Of Exception)(Function() Screen().FnSetToDB(TypeRequest("LCKTYP", "NC", "2"), "N"))
+        Assert.Equal("1", Exec("SELECT COUNT(*) FROM LCK_tTypeEnt"))
     End Sub
 
     <Fact>
@@ -97,6 +101,10 @@ Public Class LckTypeEntTests
         Assert.Equal("20", Value(ret(1), "LCK_tTypeEnt", "SecPercentUBound"))
         Assert.Equal("P001", Codes(scr.FnSetToDB(TypeRequest("LCKTYP", "MC", "1", "60", strUsr:="MAKER2"), "N")(1)))
         Assert.Equal("60|MAKER2|Y|N", Exec("SELECT SecPercentUBound || '|' || LstModBy || '|' || Approve || '|' || SendToEdit FROM LCK_tTypeEnt WHERE LckTypeID = '1'"))
+        ret = scr.FnSetToDB(TypeRequest("LCKTYP", "MC", "9"), "N")
+        Assert.Equal({"1", "V002"}, {ret(0), Codes(ret(1))})
+        ret = scr.FnSetToDB(TypeRequest("LCKTYP", "MC", "1", "5"), "N")
+        Assert.Equal({"0", "V002"}, {ret(0), Codes(ret(1))})
     End Sub
 
     <Fact>
@@ -137,7 +145,8 @@ Public Class LckTypeEntTests
         Create("LCKTYP")
         Assert.Equal("P014", Codes(Screen().FnSetToDB(TypeRequest("LCKTYPC", "A", "1", strUsr:="CHECKER1"), "N")(1)))
         Screen().FnSetToDB(TypeRequest("LCKTYPC", "MC", "1", "60"), "N")
-        Assert.Equal("P007", Codes(Screen().FnSetToDB(TypeRequest("LCKTYPC", "A", "1"), "N")(1)))
+        Dim ret() As String = Screen().FnSetToDB(TypeRequest("LCKTYPC", "A", "1"), "N")
+        Assert.Equal({"0", "P007"}, {ret(0), Codes(ret(1))})
         Assert.Equal("V040", Codes(Screen().FnSetToDB(TypeRequest("LCKTYPC", "A", "1", strUsr:="CHECKER1", strBr:="002"), "N")(1)))
         Assert.Equal("20|1", Exec("SELECT SecPercentUBound || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth) FROM LCK_tTypeEnt"))
     End Sub
@@ -147,6 +156,8 @@ Public Class LckTypeEntTests
         Create("LCKTYPC")
         Assert.Equal("P004", Codes(Screen().FnSetToDB(TypeRequest("LCKTYPC", "R", "1", strUsr:="CHECKER1"), "N")(1)))
         Assert.Equal("Y|0", Exec("SELECT Reject || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth) FROM LCK_tTypeEnt"))
+        Dim ret() As String = Screen().FnSetToDB(TypeRequest("LCKTYPC", "R", "1", strUsr:="CHECKER1"), "N")
+        Assert.Equal({"0", "E001"}, {ret(0), Codes(ret(1))})
     End Sub
 
     <Fact>
@@ -166,7 +177,8 @@ Public Class LckTypeEntTests
         Create("LCKTYPC")
         Assert.Equal("P002", Codes(Screen().FnDeleteFrmDB(TypeRequest("LCKTYPC", "D", "1"))(1)))
         Assert.Equal("0|0", Exec("SELECT (SELECT COUNT(*) FROM LCK_tTypeEnt) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth)"))
-        Assert.Equal("V099", Codes(Screen().FnDeleteFrmDB(TypeRequest("LCKTYP", "D", "7"))(1)))
+        Dim ret() As String = Screen().FnDeleteFrmDB(TypeRequest("LCKTYP", "D", "7"))
+        Assert.Equal({"0", "V099"}, {ret(0), Codes(ret(1))})
     End Sub
 
     <Fact>
