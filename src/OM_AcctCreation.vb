@@ -574,6 +574,8 @@ Public Class OM_AcctCreation
             Return StrRet
         Catch ex As Exception
             Throw
+        Finally
+            objTxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
 #End Region
@@ -805,7 +807,7 @@ Public Class OM_AcctCreation
                         End If
                     Else
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
-                        StrRet(0) = "-1"
+                        StrRet(0) = "0"
                     End If
                     ' This is the single commit point for NC/GC. strApprdByApprove starts at "-1",
                     ' and any step whose result is not "-1" sets it to "0". The master row,
@@ -909,22 +911,10 @@ Public Class OM_AcctCreation
                                 strApprdByApprove = "0"
                             End If
 
-                            ' Address statuses are first turned from "I" to "U" in the screen
-                            ' copy. The addresses are then rebuilt, and only rows whose STATUS is
-                            ' "I" are sent as new.
+                            ' The addresses are rebuilt, and only rows whose STATUS is "I" are sent
+                            ' as new. Their statuses are then turned from "I" to "U" in the screen
+                            ' copy, so the queued entry holds them as existing addresses.
                             If DsRtn.Tables("LCK_tInstEnt").Rows(0)("AcctLevelAdd") = "Y" Then
-                                dsAddUpd = DsRtn.Copy()
-                                stradd = dsAddUpd.Tables("SAM_tAddDetl").Rows(0)("Address")
-                                dsAddUpd = objTDll.FnXMLToDS(stradd, "")
-                                dsAddUpd.Tables(0).TableName = "ITEMDET"
-                                For i = 0 To dsAddUpd.Tables("ITEMDET").Rows.Count - 1
-                                    If dsAddUpd.Tables("ITEMDET").Rows(i)("STATUS") = "I" Then
-                                        dsAddUpd.Tables("ITEMDET").Rows(i)("STATUS") = "U"
-                                    End If
-                                Next
-                                stradd = objTDll.FnXMLInAttrFrmt(dsAddUpd)
-                                DsRtn.Tables("SAM_tAddDetl").Rows(0)("Address") = stradd
-
                                 dsAddUpd = DsRtn.Copy()
                                 straddxml = dsAddUpd.Tables("SAM_tAddDetl").Rows(0)("Address")
                                 dsAddRef = objTDll.FnXMLToDS(straddxml, "")
@@ -962,6 +952,17 @@ Public Class OM_AcctCreation
                                 If StrAddRet(0) <> "-1" Then
                                     strApprdByApprove = "0"
                                 End If
+                                dsAddUpd = DsRtn.Copy()
+                                stradd = dsAddUpd.Tables("SAM_tAddDetl").Rows(0)("Address")
+                                dsAddUpd = objTDll.FnXMLToDS(stradd, "")
+                                dsAddUpd.Tables(0).TableName = "ITEMDET"
+                                For i = 0 To dsAddUpd.Tables("ITEMDET").Rows.Count - 1
+                                    If dsAddUpd.Tables("ITEMDET").Rows(i)("STATUS") = "I" Then
+                                        dsAddUpd.Tables("ITEMDET").Rows(i)("STATUS") = "U"
+                                    End If
+                                Next
+                                stradd = objTDll.FnXMLInAttrFrmt(dsAddUpd)
+                                DsRtn.Tables("SAM_tAddDetl").Rows(0)("Address") = stradd
                             End If
 
                             strScrChangXML = objTDll.FnDSToXML(DsRtn)
@@ -1041,11 +1042,12 @@ Public Class OM_AcctCreation
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
                         strLclRet(1) = StrErrMsg
                         strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, Ds, StrErrMsg)
-                        strLclRet(0) = "-1"
+                        StrRet(0) = "-1"
                     Else
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                         strLclRet(1) = StrErrMsg
                         strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, Ds, StrErrMsg)
+                        StrRet(0) = "0"
                     End If
                     If strApprdByApprove = "-1" Then
                         objTxn.FuncCommitTransaction(strUnqID)
@@ -1152,6 +1154,7 @@ Public Class OM_AcctCreation
                         If strApprdByApprove = "0" Then
 
                             StrErrMsg = StrDALRet(1)
+                            strLclRet(0) = "0"
                             strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, DsRtn, StrErrMsg)
                             objTxn.FuncRollbackTransaction(strUnqID)
                             strtxnflag = "N"
@@ -1239,6 +1242,7 @@ Public Class OM_AcctCreation
                     Else
                         objTxn.FuncRollbackTransaction(strUnqID)
                         strtxnflag = "N"
+                        StrRet(0) = "0"
                     End If
 
 
@@ -1264,7 +1268,7 @@ Public Class OM_AcctCreation
                         End If
                     Else
                         strApprdByApprove = "0"
-                        StrRet(0) = "-1"
+                        StrRet(0) = "0"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                     End If
                     If strApprdByApprove = "-1" Then

@@ -116,7 +116,7 @@ Public Class AcctCreationTests
     <Fact>
     Public Sub A4_AFailedStepKeepsNothing()
         Dim ret() As String = Open("LCKACC").FnSetToDB(AcctRequest("LCKACC", "GC", "1", strPKID:="99"), "N")
-        Assert.Equal("E001", Codes(ret(1)))
+        Assert.Equal({"0", "E001"}, {ret(0), Codes(ret(1))})
         Assert.Equal("0", Exec("SELECT COUNT(*) FROM LCK_tInstEnt"))
     End Sub
 
@@ -142,9 +142,13 @@ Public Class AcctCreationTests
         Assert.Contains("1 High Street", strAddress)
         Assert.Equal("P001", Codes(scr.FnSetToDB(AcctRequest("LCKACC", "MC", "1", strExpiry:="20-01-2027", strChargeId:="C1"), "N")(1)))
         Assert.Equal("20-01-2027|MAKER1|C1", Stored("ExpiryDt || '|' || LstModBy || '|' || (SELECT GROUP_CONCAT(ChargeId) FROM LON_tAcctCharges)"))
+        ret = scr.FnSetToDB(AcctRequest("LCKACC", "MC", "7"), "N")
+        Assert.Equal({"0", "E001"}, {ret(0), Codes(ret(1))})
 
+        ' With a checker, an address row added on the screen ("I") is stored pending; the others stay as they are.
+        strAddress = strAddress.Replace("</ROWS>", "<ITEMDET SUBID=""1"" ADDTYPE=""OFFICE"" ADDRESS1=""2 Low Road"" STATUS=""I"" /></ROWS>")
         Assert.Equal("P001", Codes(Open("LCKACCC").FnSetToDB(AcctRequest("LCKACCC", "MC", "1", strAcctLevelAdd:="Y", strAddress:=strAddress, strExpiry:="25-01-2027"), "N")(1)))
-        Assert.Equal("20-01-2027|Y|1|1", Stored("ExpiryDt || '|' || SendToEdit || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth) || '|' || (SELECT COUNT(*) FROM SAM_tAddDetl WHERE PURPOSE = 'LCKACCT')"))
+        Assert.Equal("20-01-2027|Y|1|HOME Y,OFFICE N", Stored("ExpiryDt || '|' || SendToEdit || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth) || '|' || (SELECT GROUP_CONCAT(ADDTYPE || ' ' || APPROVE) FROM SAM_tAddDetl WHERE PURPOSE = 'LCKACCT')"))
         Assert.Equal("25-01-2027", Value(Open("LCKACCC").FnFetchFrmDB(AcctRequest("LCKACCC", "M", "1", strExpiry:=""))(1), "LCK_tInstEnt", "ExpiryDt"))
         Assert.Equal("1", Open("LCKACC").FnFetchFrmDB(AcctRequest("LCKACC", "M", "7"))(0))
     End Sub
@@ -156,6 +160,8 @@ Public Class AcctCreationTests
         Dim ret() As String = scr.FnFetchFrmDB(AcctRequest("LCKACCC", "U", "", strPKID:=Exec("SELECT HDU_PK_ID FROM FRW_tUnAuth"), strUsr:="CHECKER1"))
         Dim strAddress As String = Value(ret(1), "SAM_tAddDetl", "ADDRESS")
         Assert.Equal("1", Value(ret(1), "LCK_tInstEnt", "AcctID"))
+        ret = Open("LCKACCC").FnSetToDB(AcctRequest("LCKACCC", "A", "1"), "N")
+        Assert.Equal({"0", "P007"}, {ret(0), Codes(ret(1))})
         ret = scr.FnSetToDB(AcctRequest("LCKACCC", "A", "1", strAcctLevelAdd:="Y", strAddress:=strAddress, strChargeId:="C1|C2", strUsr:="CHECKER1"), "N")
         Assert.Equal("P003", Codes(ret(1)))
         Assert.Equal("Y|N|CHECKER1|1|0", Stored("Approve || '|' || SendToEdit || '|' || LstApprvdBy || '|' || (SELECT COUNT(*) FROM LCK_tInstEnt_H) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth)"))
@@ -167,6 +173,8 @@ Public Class AcctCreationTests
         Create("LCKACCC")
         Assert.Equal("P004", Codes(Open("LCKACCC", "CHECKER1").FnSetToDB(AcctRequest("LCKACCC", "R", "1", strUsr:="CHECKER1"), "N")(1)))
         Assert.Equal("Y|0", Stored("Reject || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth)"))
+        Dim ret() As String = Open("LCKACCC", "CHECKER1").FnSetToDB(AcctRequest("LCKACCC", "R", "1", strUsr:="CHECKER1"), "N")
+        Assert.Equal({"0", "E001"}, {ret(0), Codes(ret(1))})
     End Sub
 
     <Fact>
