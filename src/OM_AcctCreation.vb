@@ -570,7 +570,6 @@ Public Class OM_AcctCreation
             Ds.Tables("LCK_tInstEnt").Rows(0)("PrdID") = objTDll.FnXMLToDS(StrAdd(1), "").Tables(0).Rows(0)("PrdID")
             StrRet(0) = "-1"
             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, Ds, StrErrMsg)
-            objTxn.FuncCloseConnection(strUnqID)
             Return StrRet
         Catch ex As Exception
             Throw
