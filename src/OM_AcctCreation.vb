@@ -186,7 +186,7 @@ Public Class OM_AcctCreation
                         End If
 
                         strChargeId = objDAL.FnFetchChrgeID(strUnqID, StrPrdID)
-                        If strChargeId(0) = -1 Then
+                        If strChargeId(0) = "-1" Then
                             dsChrgTmp = objTDll.FnXMLToDS(strChargeId(1), "")
                             ' The product's charge ids are joined with "|", with no trailing
                             ' separator after the last one. Rows C1, C2, C3 give "C1|C2|C3". The
@@ -1667,7 +1667,7 @@ Public Class OM_AcctCreation
                 ' The product's charge ids are appended with "|" between them, as in the "N"
                 ' prefill.
                 strChargeId = objDAL.FnFetchChrgeID(strUnqID, StrPrdID)
-                If strChargeId(0) = -1 Then
+                If strChargeId(0) = "-1" Then
                     dsChrgTmp = objTDll.FnXMLToDS(strChargeId(1), "")
                     For inti = 0 To dsChrgTmp.Tables(0).Rows.Count - 1
                         If dsChrgTmp.Tables(0).Rows.Count - 1 = inti Or dsChrgTmp.Tables(0).Rows.Count = 1 Then

@@ -368,7 +368,7 @@ Public Class OM_LCKRenwCls
                             End If
                             dsCopyVue = FnAssignDescrFlds(dsCopyVue)
                             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsCopyVue, StrErrMsg)
-                            StrRet(0) = -1
+                            StrRet(0) = "-1"
                         Else
                             StrRet(0) = "0"
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objTheDll.FNReadResource("P019", "en-US", "MSG"), "")
@@ -425,7 +425,7 @@ Public Class OM_LCKRenwCls
                                 objBSGen.FnChngEntColValues(ColnEntVar, "evTASKNAME", "TSK_Renew_DSB")
                             End If
                             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dshis, StrErrMsg)
-                            StrRet(0) = -1
+                            StrRet(0) = "-1"
                         Else
                             StrRet(0) = "0"
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objTheDll.FNReadResource("P019", "en-US", "MSG"), "")

@@ -346,8 +346,7 @@ Public Class OM_LckOperations
                     ' on this draft.
                     dsnew.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strpkid
                     StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsnew, StrErrMsg)
-                    ' The integer -1 is stored as the string "-1".
-                    StrRet(0) = -1
+                    StrRet(0) = "-1"
 
             End Select
             Return StrRet

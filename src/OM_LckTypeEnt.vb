@@ -218,7 +218,7 @@ Public Class OM_LckTypeEnt
                             objWELNONOGEN.FnChngEntColValues(colnEntVar, "evModifiedDate", CType(dstemp.Tables(0).Rows(0)("LstModDt"), String))
                         End If
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dssel, StrErrMsg)
-                        StrRet(0) = CType(-1, String)
+                        StrRet(0) = "-1"
                         Return StrRet
                     Else
                         StrRet(0) = "1"
@@ -257,7 +257,7 @@ Public Class OM_LckTypeEnt
                             objWELNONOGEN.FnChngEntColValues(colnEntVar, "evModifiedDate", CType(dstemp.Tables(0).Rows(0)("LstModDt"), String))
                         End If
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsHis, StrErrMsg)
-                        StrRet(0) = CType(-1, String)
+                        StrRet(0) = "-1"
                         Return StrRet
                     Else
 
@@ -276,7 +276,7 @@ Public Class OM_LckTypeEnt
                     ' the requested key so that a later GF or GC acts on this same draft.
                     dsResult.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strPKID
                     StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsResult, StrErrMsg)
-                    StrRet(0) = CType(-1, String)
+                    StrRet(0) = "-1"
             End Select
             Return StrRet
         Catch ex As Exception
@@ -849,7 +849,7 @@ Public Class OM_LckTypeEnt
             strconn = objconfig.GetCnStr
 
 
-            strKyFlds = CType(DS.Tables(0).Columns("LckTypeID").ColumnName, String)
+            strKyFlds = DS.Tables(0).Columns("LckTypeID").ColumnName
             strScrMVal = DS.Tables("LCK_tTypeEnt").Rows(0)("LckTypeID")
             strdispfld = DS.Tables("LCK_tTypeEnt").Rows(0)("LckTypeID")
             ' strscreenxml holds the request as parsed. The NC and GC branch rewrites it when the
