@@ -219,7 +219,6 @@ Public Class OM_AcctCreation
                         ' missing account from a validation error.
                         strLclRet = objBL.FnChkExists(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, DsRtn, StrErrMsg))
                         If strLclRet(0) = "0" Then
-                            strLclRet(1) = strLclRet(1)
                             strLclRet(0) = "1"
                             Return strLclRet
                         End If
@@ -438,7 +437,6 @@ Public Class OM_AcctCreation
                     If StrBLRet(0) = "-1" Then
                         strLclRet = objBL.FnChkExists(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, Ds, StrErrMsg))
                         If strLclRet(0) = "0" Then
-                            strLclRet(1) = strLclRet(1)
                             strLclRet(0) = "1"
                             Return strLclRet
                         End If
@@ -639,7 +637,6 @@ Public Class OM_AcctCreation
                         strScrMnVal = DsRtn.Tables("LCK_tInstEnt").Rows(0)("BrID") + "|"
                         strScrMnVal = strScrMnVal + DsRtn.Tables("LCK_tInstEnt").Rows(0)("PrdID") + "|"
                         strScrMnVal = strScrMnVal + DsRtn.Tables("LCK_tInstEnt").Rows(0)("AcctID")
-                        _ScrXmlCaption = ScrXmlCaption
                         StrtblNm = "LCK_tInstEnt"
                         StrFldNm = "AcctID"
                         StrMsgParam = clsXMLMessage.FnReadCaption(_ScrXmlCaption, StrtblNm, StrFldNm)
@@ -1307,7 +1304,6 @@ Public Class OM_AcctCreation
             Dim dsadd As DataSet
             Dim ADD As New Data.DataTable
             Dim strAppRet() As String
-            Dim strStringXml As String
             dsadd = New DataSet
             strAppRet = New String(2) {}
             dsadd = objTDll.FnXMLToDS(strAddsXml, "")
@@ -1366,8 +1362,7 @@ Public Class OM_AcctCreation
             ' row's original creator is kept.
             FnAssignToDS(dsadd, "CRTDBY", AccessdBy, "ITEMDET")
             FnAssignToDS(dsadd, "CRTDDT", AccessdDt, "ITEMDET")
-            strStringXml = objTDll.FnXMLInAttrFrmt(dsadd)
-            Return strStringXml
+            Return objTDll.FnXMLInAttrFrmt(dsadd)
         Catch ex As Exception
             Throw
         End Try
@@ -1529,14 +1524,12 @@ Public Class OM_AcctCreation
     Private Function FnGetAutoNum(ByVal strUnqID As String, ByVal strPurpose As String, ByVal strBrID As String)
         Try
             Dim ds, dsAutnum As DataSet
-            Dim StrValue As String
             ds = New DataSet
             dsAutnum = New DataSet
 
             ds = objTDll.FnXMLToDS(objseq.GetNextValue(strUnqID, strPurpose, strBrID), "")
             If ds.Tables(0).Rows.Count > 0 Then
-                StrValue = ds.Tables(0).Rows(0)("Value")
-                Return StrValue
+                Return ds.Tables(0).Rows(0)("Value")
 
             End If
 

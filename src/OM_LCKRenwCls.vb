@@ -332,9 +332,8 @@ Public Class OM_LCKRenwCls
                     Else
                         objBSGen.FnChngEntColValues(ColnEntVar, "evTASKNAME", "TSK_Renew_DSB")
                     End If
-                    Dim strXML2 As String = objXMLMsg.FuncSetXMLString(ColnEntVar, dsTxn, StrErrMsg)
                     StrRet(0) = "-1"
-                    StrRet(1) = strXML2
+                    StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsTxn, StrErrMsg)
                     Return StrRet
 
                 Case "V"

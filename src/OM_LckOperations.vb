@@ -82,8 +82,6 @@ Public Class OM_LckOperations
     Dim dsmod As New DataSet
     Dim dt As New DataTable
     Dim strauth() As String
-    Dim dstest As New DataSet
-    Dim retstr As String
     Dim dssel As New DataSet
     Dim strsel() As String
 
@@ -238,11 +236,10 @@ Public Class OM_LckOperations
                     strpkid = dsobj.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
                     strauth = objuna.FnGETUnAuth(strUnqID, strpkid)
                     dsobj = objthedll.FnXMLToDS(strauth(1), "")
-                    dstest = objthedll.FnXMLToDS(dsobj.Tables(0).Rows(0)(0), "")
                     dsun = objthedll.FnXMLToDS(dsobj.Tables(0).Rows(0)(0), "")
                     objsys.FnReturnRecStatusEnt(strUnqID, strlang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, StrOprBrID, "N", "N")
                     Dim dsstatus = New DataSet
-                    StrLclRet = objDAL.FnFetchRecStatus(strUnqID, dstest.Tables(strTblName).Rows(0)("BrID"), dstest.Tables(strTblName).Rows(0)("PrdID"), dstest.Tables(strTblName).Rows(0)("AcctID"), dstest.Tables(strTblName).Rows(0)("LckOprId"))
+                    StrLclRet = objDAL.FnFetchRecStatus(strUnqID, dsun.Tables(strTblName).Rows(0)("BrID"), dsun.Tables(strTblName).Rows(0)("PrdID"), dsun.Tables(strTblName).Rows(0)("AcctID"), dsun.Tables(strTblName).Rows(0)("LckOprId"))
                     If (StrLclRet(0) = "-1") Then
                         dsstatus = objthedll.FnXMLToDS(StrLclRet(1), "")
                         objBSGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsstatus.Tables(0).Rows(0)("SendToEdit"))
@@ -250,9 +247,8 @@ Public Class OM_LckOperations
                         objBSGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsstatus.Tables(0).Rows(0)("LstModDt"))
                     End If
 
-                    retstr = objXMLMsg.FuncSetXMLString(ColnEntVar, dstest, StrErrMsg)
                     StrRet(0) = "-1"
-                    StrRet(1) = retstr
+                    StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsun, StrErrMsg)
 
                 Case "V"
 
@@ -868,23 +864,19 @@ Public Class OM_LckOperations
     ''' XML has no rows, because the function then ends without a Return.
     ''' </summary>
     Public Function FnGenerateLOprID(ByVal strunqid As String, ByVal strPurpose As String) As String
-        Dim retval As String
-        Dim LOprID As String
         Dim ds As New DataSet
         Dim dsSeq As New DataSet
         Dim XMLSeq As String
         Try
-            retval = ""
             ds = New DataSet
             dsSeq = New DataSet
             With objSeqGen
-                XMLSeq = .GetNextValue(strunqid, strPurpose, retval)
+                XMLSeq = .GetNextValue(strunqid, strPurpose, "")
             End With
             ds = objthedll.FnXMLToDS(XMLSeq, "")
             If ds.Tables.Count > 0 Then
                 If ds.Tables(0).Rows.Count > 0 Then
-                    LOprID = ds.Tables(0).Rows(0)("Value")
-                    Return LOprID
+                    Return ds.Tables(0).Rows(0)("Value")
                 End If
             End If
         Catch ex As Exception
@@ -897,7 +889,6 @@ Public Class OM_LckOperations
     ''' SetNextValue's result. It returns Nothing when the first read has no rows.
     ''' </summary>
     Public Function FnSetLOprID(ByVal strunqid As String, ByVal strPurpose As String) As String
-        Dim LOprID As String
         Dim ds As New DataSet
         Dim dsSeq As New DataSet
         Dim XMLSeq As String
@@ -914,8 +905,7 @@ Public Class OM_LckOperations
                 If ds.Tables(0).Rows.Count > 0 Then
                     XMLSeq = objSeqGen.SetNextValue(strunqid, ds.Tables(0).Rows(0)("Value"), strPurpose, "", "")
                     dsSeq = objthedll.FnXMLToDS(XMLSeq, "")
-                    LOprID = dsSeq.Tables(0).Rows(0)("Value")
-                    Return LOprID
+                    Return dsSeq.Tables(0).Rows(0)("Value")
                 End If
             End If
         Catch ex As Exception

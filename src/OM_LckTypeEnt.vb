@@ -186,10 +186,8 @@ Public Class OM_LckTypeEnt
                         objWELNONOGEN.FnChngEntColValues(colnEntVar, "evModifiedBy", CType(dsstate.Tables(0).Rows(0)("LstModBy"), String))
                         objWELNONOGEN.FnChngEntColValues(colnEntVar, "evModifiedDate", CType(dsstate.Tables(0).Rows(0)("LstModDt"), String))
                     End If
-                    Dim StrReturnXML As String
-                    StrReturnXML = objxmlmsg.FuncSetXMLString(colnEntVar, dsun, StrErrMsg)
                     StrRet(0) = "-1"
-                    StrRet(1) = StrReturnXML
+                    StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsun, StrErrMsg)
                 Case "V"
                     objbl.ScrXmlSchema = _ScrXmlSchema
                     StrLclRet = objbl.FnRecValdtn(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg))
@@ -875,8 +873,7 @@ Public Class OM_LckTypeEnt
 
             If dsCd.Tables.Count > 0 Then
                 If dsCd.Tables(0).Rows.Count > 0 Then
-                    Dim str As String = CType(dsCd.Tables(0).Rows(0)("Value"), String)
-                    Return str
+                    Return CType(dsCd.Tables(0).Rows(0)("Value"), String)
                 End If
             End If
         Catch ex As Exception
