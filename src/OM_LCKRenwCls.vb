@@ -337,8 +337,8 @@ Public Class OM_LCKRenwCls
                     Return StrRet
 
                 Case "V"
-                    Dim dsCopyVue As New DataSet
-                    Dim dtCopyVue As New DataTable
+                    Dim dsCopyView As New DataSet
+                    Dim dtCopyView As New DataTable
                     objbl.ScrXmlSchema = _ScrXmlSchema
                     objbl.ScrXmlCaption = _ScrXmlCaption
                     ' View validates the submitted screen before reading the stored record.
@@ -354,8 +354,8 @@ Public Class OM_LCKRenwCls
 
                         Dim strGetData() As String = objdal.FnGetData(strUnqID, Strbrid, stracctid, strprdid, strOPRTN)
                         If strGetData(0) = "-1" Then
-                            dsCopyVue = objTheDll.FnXMLToDS(strGetData(1), "")
-                            dsCopyVue.Tables(0).TableName = "LCK_tInstEnt"
+                            dsCopyView = objTheDll.FnXMLToDS(strGetData(1), "")
+                            dsCopyView.Tables(0).TableName = "LCK_tInstEnt"
                             objsys.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, stropbrid, "Y", "N")
                             Dim dsRecSts As New DataSet
                             StrLclRet = objdal.FnFetchRecStatus(strUnqID, Strbrid, strprdid, stracctid)
@@ -365,8 +365,8 @@ Public Class OM_LCKRenwCls
                                 objBSGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", CStr(dsRecSts.Tables(0).Rows(0).Item("LstModBy")))
                                 objBSGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", CStr(dsRecSts.Tables(0).Rows(0).Item("LstModDt")))
                             End If
-                            dsCopyVue = FnAssignDescrFlds(dsCopyVue)
-                            StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsCopyVue, StrErrMsg)
+                            dsCopyView = FnAssignDescrFlds(dsCopyView)
+                            StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsCopyView, StrErrMsg)
                             StrRet(0) = "-1"
                         Else
                             StrRet(0) = "0"
@@ -458,7 +458,7 @@ Public Class OM_LCKRenwCls
                     Dim strApproveFlg As String = "Y"
                     ' "-1" until any write step returns something other than "-1". One failed step
                     ' rolls back the whole save.
-                    Dim Resutlstatus As String = "-1"
+                    Dim ResultStatus As String = "-1"
                     Dim dsResult As New DataSet
                     ' TxnFlag stays True until a commit or rollback happens. If an exception
                     ' escapes first, Finally rolls back.
@@ -482,7 +482,7 @@ Public Class OM_LCKRenwCls
 
                             StrLclRet = objdal.FnUPDLckRenwCls(strMnuID, strUnqID, strScr, strDtTime, strUsrID, strApproveFlg, TxnCount, strOPRTN, strLang)
                             If Not StrLclRet(0) = "-1" Then
-                                Resutlstatus = "0"
+                                ResultStatus = "0"
                             End If
                         Else
                             Dim StrUnAuth() As String = objuna.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, stropbrid)
@@ -492,7 +492,7 @@ Public Class OM_LCKRenwCls
 
                                 StrLclRet = objdal.FnUPDLckRenwCls(strMnuID, strUnqID, strScr, strDtTime, strUsrID, strApproveFlg, TxnCount, strOPRTN, strLang)
                                 If Not StrLclRet(0) = "-1" Then
-                                    Resutlstatus = "0"
+                                    ResultStatus = "0"
                                 End If
                                 ' When opened from a parent screen, the parent's entry is queued
                                 ' first with _ParentXML, and this screen's entry only if that
@@ -508,18 +508,18 @@ Public Class OM_LCKRenwCls
 
                                             StrLclRet = objuna.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
                                             If Not StrLclRet(0) = "-1" Then
-                                                Resutlstatus = "0"
+                                                ResultStatus = "0"
 
                                             End If
                                         Else
-                                            Resutlstatus = "0"
+                                            ResultStatus = "0"
 
                                         End If
                                     Else
                                         StrLclRet = objuna.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
 
                                         If Not StrLclRet(0) = "-1" Then
-                                            Resutlstatus = "0"
+                                            ResultStatus = "0"
 
                                         End If
                                     End If
@@ -528,14 +528,14 @@ Public Class OM_LCKRenwCls
                                     StrLclRet = objuna.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
 
                                     If Not StrLclRet(0) = "-1" Then
-                                        Resutlstatus = "0"
+                                        ResultStatus = "0"
 
                                     End If
                                 End If
                             Else
                                 StrLclRet = objuna.FnUpdateUnAuth(strUnqID, strMnuID, strScrMVal, stropbrid, strdispfld, strscreenxml, strUsrID, strDtTime)
                                 If Not StrLclRet(0) = "-1" Then
-                                    Resutlstatus = "0"
+                                    ResultStatus = "0"
 
                                 End If
 
@@ -544,7 +544,7 @@ Public Class OM_LCKRenwCls
                         End If
 
                         ' P001 reports a commit and E001 a rollback. Element 0 carries the outcome.
-                        If Resutlstatus = "-1" Then
+                        If ResultStatus = "-1" Then
                             objDATxn.FuncCommitTransaction(strUnqID)
                             TxnFlag = False
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objTheDll.FNReadResource("P001", "en-US", "MSG"), "")
@@ -558,13 +558,13 @@ Public Class OM_LCKRenwCls
 
 
                     Else
-                        Resutlstatus = "0"
+                        ResultStatus = "0"
                         StrLclRet(1) = StrRetval(1)
                     End If
 
                     StrErrMsg = StrLclRet(1)
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
-                    StrLclRet(0) = Resutlstatus
+                    StrLclRet(0) = ResultStatus
                     Return StrLclRet
 
 
@@ -572,7 +572,7 @@ Public Class OM_LCKRenwCls
 
                     Dim StrAcMsg As String
                     Dim dsapp As New DataSet
-                    Dim dsbrnch As New DataSet
+                    Dim dsscr As New DataSet
                     Dim ds As New DataSet
                     Dim dsBat As New DataSet
                     Dim ApproveFlg As String = "N"
@@ -582,11 +582,11 @@ Public Class OM_LCKRenwCls
                     objDATxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.dalReadCommitted)
                     TxnFlag = True
                     Dim StrTname, Strmvalue As String
-                    Dim strtemp As String() = objuna.FnApprove(strUnqID, strMnuID, strScrMVal, stropbrid, strUsrID, strDtTime)
-                    If strtemp(0) = "1" Then
-                        dsapp = objTheDll.FnXMLToDS(strtemp(1), "")
-                        dsbrnch = objTheDll.FnXMLToDS(CStr(dsapp.Tables(0).Rows(0).Item(0)), "")
-                        ds = dsbrnch.Copy
+                    Dim StrApprvRet As String() = objuna.FnApprove(strUnqID, strMnuID, strScrMVal, stropbrid, strUsrID, strDtTime)
+                    If StrApprvRet(0) = "1" Then
+                        dsapp = objTheDll.FnXMLToDS(StrApprvRet(1), "")
+                        dsscr = objTheDll.FnXMLToDS(CStr(dsapp.Tables(0).Rows(0).Item(0)), "")
+                        ds = dsscr.Copy
                         Dim TblCnt As Integer
                         ' Column 0 of the approved queue row holds the screen XML parsed just
                         ' above, so copying starts at 1. Every other column of that row becomes a
@@ -619,13 +619,13 @@ Public Class OM_LCKRenwCls
                         ' Codes 2 to 5 from FnApprove only pick a message and answer failure. No
                         ' data is changed on these paths.
                         StrLclRet(0) = "0"
-                        If strtemp(0) = "2" Then
+                        If StrApprvRet(0) = "2" Then
                             StrAcMsg = "P014"
-                        ElseIf strtemp(0) = "3" Then
+                        ElseIf StrApprvRet(0) = "3" Then
                             StrAcMsg = "P007"
-                        ElseIf strtemp(0) = "4" Then
+                        ElseIf StrApprvRet(0) = "4" Then
                             StrAcMsg = "V040"
-                        ElseIf strtemp(0) = "5" Then
+                        ElseIf StrApprvRet(0) = "5" Then
                             StrAcMsg = "P008"
                         Else
                             StrAcMsg = "E014"
@@ -683,7 +683,7 @@ Public Class OM_LCKRenwCls
         Try
             Dim dsResult As New DataSet
             Dim dsDets As New DataSet
-            Dim strDispFld As String
+            Dim strExpiryDt As String
             objXMLMsg.FuncGetXMLString(xmlstr, ColnEntVar, ds, StrErrMsg, _ScrXmlSchema)
             FnAssgnEvToStr(xmlstr, ColnEntVar, dsobj)
             objXMLMsg.FuncGetXMLString(xmlstr, ColnEntVar, ds, StrErrMsg, _ScrXmlSchema)
@@ -710,12 +710,12 @@ Public Class OM_LCKRenwCls
                     ' becomes ExpiryDt "Y" with PrevExpDate "X", so the value shown before the
                     ' change is kept. An empty ExpiryDt, as Renewal leaves it, keeps PrevExpDate.
                     If ds.Tables("LCK_tInstEnt").Rows(0).Item("AccStatus") = "Closure" Then
-                        strDispFld = ds.Tables("LCK_tInstEnt").Rows(0).Item("ExpiryDt")
+                        strExpiryDt = ds.Tables("LCK_tInstEnt").Rows(0).Item("ExpiryDt")
 
                         ds.Tables("LCK_tInstEnt").Rows(0).Item("ExpiryDt") = ds.Tables("TBLCONTROL").Rows(0).Item("PrevExpDate")
 
                         ds.Tables("TBLCONTROL").Rows(0).Item("PrevStatus") = ds.Tables("LCK_tInstEnt").Rows(0).Item("AccStatus")
-                        If strDispFld <> "" Then ds.Tables("TBLCONTROL").Rows(0).Item("PrevExpDate") = strDispFld
+                        If strExpiryDt <> "" Then ds.Tables("TBLCONTROL").Rows(0).Item("PrevExpDate") = strExpiryDt
                     Else
                         ' Any status other than Closure clears ExpiryDt, so it must be entered
                         ' again for the new period.

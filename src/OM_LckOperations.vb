@@ -498,8 +498,8 @@ Public Class OM_LckOperations
                     strsdxml = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
 
 
-                    OBJBL.ScrXmlSchema = _ScrXmlSchema
-                    OBJBL.ScrXmlCaption = _ScrXmlCaption
+                    objBL.ScrXmlSchema = _ScrXmlSchema
+                    objBL.ScrXmlCaption = _ScrXmlCaption
                     resbol = objBL.FnRecValdtn(strsdxml)
                     If (resbol(0) = "-1") Then
 
@@ -718,7 +718,7 @@ Public Class OM_LckOperations
 
 
                 Case "R"
-                    Dim Reject As Integer = 0
+                    Dim RejHist As Integer = 0
                     Dim dsReject As New DataSet
 
                     objDATxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
@@ -729,12 +729,12 @@ Public Class OM_LckOperations
                         strretval = "0"
                     End If
 
-                    Dim Reject1 As String = "R"
+                    Dim RejFlag As String = "R"
                     dsReject = objthedll.FnXMLToDS(StringXml, "")
                     strXML = objthedll.FnDSToXML(dsReject)
                     ' Both reject steps run even when the first has failed, and either failure
                     ' rolls both back. The record is updated with edit flag "R" and history 0.
-                    StrLclRet = objDAL.FnUPDopertions(strUnqID, strXML, strLogDt, strUsrID, AllowOverride, Reject1, Reject, strMnuID, strOPRTN, strlang, "R")
+                    StrLclRet = objDAL.FnUPDopertions(strUnqID, strXML, strLogDt, strUsrID, AllowOverride, RejFlag, RejHist, strMnuID, strOPRTN, strlang, "R")
                     If StrLclRet(0) <> "-1" Then
                         strretval = "0"
                     End If
@@ -1027,10 +1027,10 @@ Public Class OM_LckOperations
         End Try
     End Function
     ''' <summary>
-    ''' Sets INNERTEXT on every entity item named ItemName, not just the first. When Uppend is True,
+    ''' Sets INNERTEXT on every entity item named ItemName, not just the first. When Append is True,
     ''' the value is appended to the old one instead.
     ''' </summary>
-    Private Function FnChangeColValues(ByVal ItemName As String, ByVal ItemValue As String, Optional ByVal Uppend As Boolean = False)
+    Private Function FnChangeColValues(ByVal ItemName As String, ByVal ItemValue As String, Optional ByVal Append As Boolean = False)
         Try
             Dim CtrlVal As Object
             Dim I As Integer
@@ -1041,7 +1041,7 @@ Public Class OM_LckOperations
                     ' Collection keys must be unique, so the old INNERTEXT is removed before the
                     ' new one is added.
                     ColnEntVar(I).Remove("INNERTEXT")
-                    If Uppend = True Then
+                    If Append = True Then
                         ColnEntVar(I).Add(CtrlVal + ItemValue, "INNERTEXT")
                     Else
                         ColnEntVar(I).Add(ItemValue, "INNERTEXT")
