@@ -591,8 +591,8 @@ Public Class OM_AcctCreation
             Dim strChrgFlg, strAppFlg As String
             Dim intj, intk As Integer
             Dim StrRejRet() As String
-            Dim strApprdByApprove As String
-            strApprdByApprove = "-1"
+            Dim strResultStatus As String
+            strResultStatus = "-1"
             dsadd = New DataSet
 
             FnAssgnEvToStr(strXml, ColnEntVar, Ds)
@@ -681,7 +681,7 @@ Public Class OM_AcctCreation
                         StrHist = "Y"
                         StrDALRet = objDAL.Func_LCK_sINSCtrlAcctMst(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, DsRtn, StrErrMsg), StrHist, AllowOverride, strOPRTN)
                         If StrDALRet(0) <> "-1" Then
-                            strApprdByApprove = "0"
+                            strResultStatus = "0"
                         End If
 
                     Else
@@ -707,13 +707,13 @@ Public Class OM_AcctCreation
 
                         StrDALRet = objDAL.Func_LCK_sINSCtrlAcctMst(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, DsRtn, StrErrMsg), StrHist, AllowOverride, strOPRTN)
                         If StrDALRet(0) <> "-1" Then
-                            strApprdByApprove = "0"
+                            strResultStatus = "0"
                         End If
                     End If
                     ' Account-level addresses are written only when the master insert succeeded
                     ' and AcctLevelAdd is "Y". Customer-level addresses are not touched by this
                     ' screen.
-                    If strApprdByApprove = "-1" Then
+                    If strResultStatus = "-1" Then
                         If DsRtn.Tables("LCK_tInstEnt").Rows(0)("AcctLevelAdd") = "Y" Then
                             dsAddUpd = DsRtn.Copy()
                             straddxml = DsRtn.Tables("SAM_tAddDetl").Rows(0)(0)
@@ -753,7 +753,7 @@ Public Class OM_AcctCreation
 
                                 StrAddRet = objAdds.FuncSetToDB(strUnqID, stradd, "N", "")
                                 If StrAddRet(0) <> "-1" Then
-                                    strApprdByApprove = "0"
+                                    strResultStatus = "0"
                                 End If
                                 ' Once saved, address rows with STATUS "I" are returned to the
                                 ' screen as "U". A later submit then treats them as existing rows
@@ -778,7 +778,7 @@ Public Class OM_AcctCreation
                         strScrChangXML = objTDll.FnDSToXML(DsRtn)
                         StrRet = objuna.FnInsertUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strCrtdBy, strCrtdDtTime, strScrChangXML)
                         If StrRet(0) <> "-1" Then
-                            strApprdByApprove = "0"
+                            strResultStatus = "0"
                         End If
                     End If
 
@@ -787,13 +787,13 @@ Public Class OM_AcctCreation
                     If strOPRTN = "GC" Then ''When draft else part
                         StrRet = objdraft.FnDeleteDraft(strUnqID, strPKID)
                         If StrRet(0) <> "-1" Then
-                            strApprdByApprove = "0"
+                            strResultStatus = "0"
                         End If
                     End If
 
                     ' P020 reports an auto-approved save and P006 a save awaiting approval. E001
                     ' is reported if any step failed.
-                    If strApprdByApprove = "-1" Then
+                    If strResultStatus = "-1" Then
                         If StrApprove = "0" Then
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objTDll.FNReadResource("P020", strlang, "MSG"), "")
                             StrRet(0) = "-1"
@@ -805,11 +805,11 @@ Public Class OM_AcctCreation
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                         StrRet(0) = "0"
                     End If
-                    ' This is the single commit point for NC/GC. strApprdByApprove starts at "-1",
+                    ' This is the single commit point for NC/GC. strResultStatus starts at "-1",
                     ' and any step whose result is not "-1" sets it to "0". The master row,
                     ' addresses, unauthorised entry and draft delete are therefore all kept or all
                     ' rolled back together.
-                    If strApprdByApprove = "-1" Then
+                    If strResultStatus = "-1" Then
                         objTxn.FuncCommitTransaction(strUnqID)
                         strtxnflag = "N"
                     Else
@@ -852,7 +852,7 @@ Public Class OM_AcctCreation
 
                         strLclRet = objDAL.FN_LCK_sUPDCtrlAcctMst(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, DsRtn, StrErrMsg), AllowOverride, strCommit, strApp, strOPRTN, "")
                         If strLclRet(0) <> "-1" Then
-                            strApprdByApprove = "0"
+                            strResultStatus = "0"
                         End If
                         If DsRtn.Tables("LCK_tInstEnt").Rows(0)("AcctLevelAdd") = "Y" Then
                             dsAddUpd = DsRtn.Copy()
@@ -881,7 +881,7 @@ Public Class OM_AcctCreation
                             stradd = "<NewDataSet>" + stradd + "</NewDataSet>"
                             StrAddRet = objAdds.FuncSetToDB(strUnqID, stradd, "Y", "")
                             If StrAddRet(0) <> "-1" Then
-                                strApprdByApprove = "0"
+                                strResultStatus = "0"
                             End If
 
                         End If
@@ -904,7 +904,7 @@ Public Class OM_AcctCreation
 
                             strLclRet = objDAL.Func_LCK_sINSCtrlAcctMst(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, DsRtn, StrErrMsg), strApp, AllowOverride, strOPRTN)
                             If strLclRet(0) <> "-1" Then
-                                strApprdByApprove = "0"
+                                strResultStatus = "0"
                             End If
 
                             ' The addresses are rebuilt, and only rows whose STATUS is "I" are sent
@@ -946,7 +946,7 @@ Public Class OM_AcctCreation
 
                                 StrAddRet = objAdds.FuncSetToDB(strUnqID, stradd, "N", "")
                                 If StrAddRet(0) <> "-1" Then
-                                    strApprdByApprove = "0"
+                                    strResultStatus = "0"
                                 End If
                                 dsAddUpd = DsRtn.Copy()
                                 stradd = dsAddUpd.Tables("SAM_tAddDetl").Rows(0)("Address")
@@ -964,7 +964,7 @@ Public Class OM_AcctCreation
                             strScrChangXML = objTDll.FnDSToXML(DsRtn)
                             StrUnRet = objuna.FnInsertUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strCrtdBy, strCrtdDtTime, strScrChangXML)
                             If StrUnRet(0) <> "-1" Then
-                                strApprdByApprove = "0"
+                                strResultStatus = "0"
                             End If
                         Else
                             strApp = "N"
@@ -974,7 +974,7 @@ Public Class OM_AcctCreation
                             FnAssignToDS(DsRtn, "LSTMODBY", strCrtdBy, "LCK_tInstEnt")
                             strLclRet = objDAL.Func_LCK_sINSCtrlAcctMst(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, DsRtn, StrErrMsg), strApp, AllowOverride, strOPRTN)
                             If strLclRet(0) <> "-1" Then
-                                strApprdByApprove = "0"
+                                strResultStatus = "0"
                             End If
                             If DsRtn.Tables("LCK_tInstEnt").Rows(0)("AcctLevelAdd") = "Y" Then
                                 dsAddUpd = DsRtn.Copy()
@@ -1011,7 +1011,7 @@ Public Class OM_AcctCreation
 
                                     StrAddRet = objAdds.FuncSetToDB(strUnqID, stradd, "N", "")
                                     If StrAddRet(0) <> "-1" Then
-                                        strApprdByApprove = "0"
+                                        strResultStatus = "0"
                                     End If
                                     ' Once inserted, the new rows are marked "U" in the screen
                                     ' copy. The updated unauthorised entry then holds them as
@@ -1030,11 +1030,11 @@ Public Class OM_AcctCreation
                             strScrChangXML = objTDll.FnDSToXML(DsRtn)
                             StrUnRet = objuna.FnUpdateUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strScrChangXML, strCrtdBy, strCrtdDtTime)
                             If StrUnRet(0) <> "-1" Then
-                                strApprdByApprove = "0"
+                                strResultStatus = "0"
                             End If
                         End If
                     End If
-                    If strApprdByApprove = "-1" Then
+                    If strResultStatus = "-1" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
                         strLclRet(1) = StrErrMsg
                         strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, Ds, StrErrMsg)
@@ -1045,7 +1045,7 @@ Public Class OM_AcctCreation
                         strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, Ds, StrErrMsg)
                         StrRet(0) = "0"
                     End If
-                    If strApprdByApprove = "-1" Then
+                    If strResultStatus = "-1" Then
                         objTxn.FuncCommitTransaction(strUnqID)
                         strtxnflag = "N"
                     Else
@@ -1062,10 +1062,10 @@ Public Class OM_AcctCreation
                     strscreenxml = objTDll.FnDSToXML(DsRtn)
                     strLclRet = objdraft.FnInsertDraft(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strscreenxml, strCrtdBy, strCrtdDtTime)
                     If strLclRet(0) <> "-1" Then
-                        strApprdByApprove = "0"
+                        strResultStatus = "0"
                     End If
 
-                    If strApprdByApprove = "-1" Then
+                    If strResultStatus = "-1" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objTDll.FNReadResource("P005", strlang, "MSG"), "")
                         StrRet(0) = "-1"
                     Else
@@ -1073,7 +1073,7 @@ Public Class OM_AcctCreation
                         StrRet(0) = "0"
                     End If
 
-                    If strApprdByApprove = "-1" Then
+                    If strResultStatus = "-1" Then
                         objTxn.FuncCommitTransaction(strUnqID)
                         strtxnflag = "N"
                     Else
@@ -1087,10 +1087,10 @@ Public Class OM_AcctCreation
                     strscreenxml = objTDll.FnDSToXML(DsRtn)
                     strLclRet = objdraft.FnUpdateDraft(strUnqID, strPKID, StrDispFld, strscreenxml, strCrtdBy, strCrtdDtTime)
                     If strLclRet(0) <> "-1" Then
-                        strApprdByApprove = "0"
+                        strResultStatus = "0"
                     End If
 
-                    If strApprdByApprove = "-1" Then
+                    If strResultStatus = "-1" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objTDll.FNReadResource("P005", strlang, "MSG"), "")
                         StrRet(0) = "-1"
                     Else
@@ -1098,7 +1098,7 @@ Public Class OM_AcctCreation
                         StrRet(0) = "0"
                     End If
 
-                    If strApprdByApprove = "-1" Then
+                    If strResultStatus = "-1" Then
                         objTxn.FuncCommitTransaction(strUnqID)
                         strtxnflag = "N"
                     Else
@@ -1142,12 +1142,12 @@ Public Class OM_AcctCreation
                         StrDALRet = objDAL.FN_LCK_sUPDCtrlAcctMst(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsApp, StrErrMsg), AllowOverride, strChrgFlg, strAppFlg, strOPRTN, _ScrXmlCaption)
 
                         If StrDALRet(0) <> "-1" Then
-                            strApprdByApprove = "0"
+                            strResultStatus = "0"
                         End If
 
                         ' If the master update fails, this returns at once with a rollback.
                         ' strtxnflag is cleared first so that Finally does not roll back again.
-                        If strApprdByApprove = "0" Then
+                        If strResultStatus = "0" Then
 
                             StrErrMsg = StrDALRet(1)
                             strLclRet(0) = "0"
@@ -1162,12 +1162,12 @@ Public Class OM_AcctCreation
                         If StrDALRet(0) = "-1" Then
                             StrUnRet = objuna.FnDeleteUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
                             If StrUnRet(0) <> "-1" Then
-                                strApprdByApprove = "0"
+                                strResultStatus = "0"
                             End If
                         End If
 
                         If DsRtn.Tables("LCK_tInstEnt").Rows(0)("AcctLevelAdd") = "Y" Then
-                            If strApprdByApprove = "-1" Then
+                            If strResultStatus = "-1" Then
                                 dsAddUpd = DsRtn.Copy()
 
                                 straddxml = dsAddUpd.Tables("SAM_tAddDetl").Rows(0)(0)
@@ -1205,7 +1205,7 @@ Public Class OM_AcctCreation
 
                                     StrAddRet = objAdds.FuncSetToDB(strUnqID, stradd, "Y", "A")
                                     If StrAddRet(0) <> "-1" Then
-                                        strApprdByApprove = "0"
+                                        strResultStatus = "0"
                                     End If
 
                                 End If
@@ -1213,7 +1213,7 @@ Public Class OM_AcctCreation
                         End If
                         ' Outcome "2" (P014) leaves the flag at "-1" and commits. Outcomes "3",
                         ' "4" and "5" force a rollback with their own message.
-                        If strApprdByApprove = "-1" Then
+                        If strResultStatus = "-1" Then
                             strMsgCode = "P003"
                             StrRet(0) = "-1"
                         Else
@@ -1223,16 +1223,16 @@ Public Class OM_AcctCreation
                         strMsgCode = "P014"
                     ElseIf StrApvRet(0) = "3" Then
                         strMsgCode = "P007"
-                        strApprdByApprove = "0"
+                        strResultStatus = "0"
                     ElseIf StrApvRet(0) = "4" Then
                         strMsgCode = "V040"
-                        strApprdByApprove = "0"
+                        strResultStatus = "0"
                     ElseIf StrApvRet(0) = "5" Then
                         strMsgCode = "P008"
-                        strApprdByApprove = "0"
+                        strResultStatus = "0"
                     End If
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgCode, "Process", objTDll.FNReadResource(strMsgCode, strlang, "MSG"), "")
-                    If strApprdByApprove = "-1" Then
+                    If strResultStatus = "-1" Then
                         objTxn.FuncCommitTransaction(strUnqID)
                         strtxnflag = "N"
                     Else
@@ -1253,9 +1253,9 @@ Public Class OM_AcctCreation
                         strRec = "N"
                         strLclRet = objDAL.FN_LCK_sUPDCtrlAcctMst(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, DsRtn, StrErrMsg), AllowOverride, dEdit, strRec, strOPRTN, "")
                         If strLclRet(0) <> "-1" Then
-                            strApprdByApprove = "0"
+                            strResultStatus = "0"
                         End If
-                        If strApprdByApprove = "-1" Then
+                        If strResultStatus = "-1" Then
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "Process", objTDll.FNReadResource("P004", strlang, "MSG"), "")
                             StrRet(0) = "-1"
                         Else
@@ -1263,11 +1263,11 @@ Public Class OM_AcctCreation
                             StrRet(0) = "0"
                         End If
                     Else
-                        strApprdByApprove = "0"
+                        strResultStatus = "0"
                         StrRet(0) = "0"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                     End If
-                    If strApprdByApprove = "-1" Then
+                    If strResultStatus = "-1" Then
                         objTxn.FuncCommitTransaction(strUnqID)
                         strtxnflag = "N"
                         strLclRet(0) = "0"

@@ -285,7 +285,7 @@ Public Class OM_LckTypeEnt
     End Function
     Public Function FnSetToDB(ByVal XMLStr As String, ByVal AllowOverride As String) As String()
         Try
-            Dim StrRecCnt As String
+            Dim StrResultStatus As String
             Dim StrReturnXML As String 'Variable holds Return XML
             Dim StrActionType As String
             Dim nRecs As Integer
@@ -294,9 +294,9 @@ Public Class OM_LckTypeEnt
             Dim StrChkRet() As String
             Dim StrUnAuthRet() As String
             Dim ctr As Int32
-            ' StrRecCnt stays "-1" while every step succeeds. Any step that returns something
+            ' StrResultStatus stays "-1" while every step succeeds. Any step that returns something
             ' other than "-1" sets it to "0", and the commit below then becomes a rollback.
-            StrRecCnt = "-1"
+            StrResultStatus = "-1"
             ' The MC, A and R branches set StrRet(0) to another value when they refuse the request
             ' or roll back; otherwise it keeps this "-1".
             StrRet(0) = "-1"
@@ -355,7 +355,7 @@ Public Class OM_LckTypeEnt
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", strLang, "MSG"), "")
                             End If
                             If StrLclRet(0) <> "-1" Then
-                                StrRecCnt = "0"
+                                StrResultStatus = "0"
                             End If
 
                         Else
@@ -372,7 +372,7 @@ Public Class OM_LckTypeEnt
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
                             End If
                             If StrLclRet(0) <> "-1" Then
-                                StrRecCnt = "0"
+                                StrResultStatus = "0"
                             End If
                             ' With a parent menu set and no pending parent entry ("0"), the parent
                             ' entry is inserted first with _ParentXML. This screen's entry follows
@@ -385,22 +385,22 @@ Public Class OM_LckTypeEnt
                                     If StrLclRet(0) = "-1" Then
                                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
                                         If StrLclRet(0) <> "-1" Then
-                                            StrRecCnt = "0"
+                                            StrResultStatus = "0"
                                         End If
                                     Else
-                                        StrRecCnt = "0"
+                                        StrResultStatus = "0"
                                     End If
                                 Else
                                     StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
                                     If StrLclRet(0) <> "-1" Then
-                                        StrRecCnt = "0"
+                                        StrResultStatus = "0"
                                     End If
                                 End If
                             Else
                                 StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
 
                                 If StrLclRet(0) <> "-1" Then
-                                    StrRecCnt = "0"
+                                    StrResultStatus = "0"
                                 End If
                             End If
                         End If
@@ -410,12 +410,12 @@ Public Class OM_LckTypeEnt
                             ' delete rolls back the new record as well.
                             StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)
                             If StrLclRet(0) <> "-1" Then
-                                StrRecCnt = "0"
+                                StrResultStatus = "0"
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P027", "validation", objthedll.FNReadResource("P027", strLang, "MSG"), "")
                             End If
                         End If
 
-                        If StrRecCnt = "-1" Then
+                        If StrResultStatus = "-1" Then
                             objdatxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "-1"
@@ -472,7 +472,7 @@ Public Class OM_LckTypeEnt
                             strmodxml = objthedll.FnDSToXML(ds)
                             StrLclRet = objdal.FnUpdAstMSt(strMnuID, strunqid, strmodxml, strDtTime, strUsrID, AllowOverride, stredit, nRecs, strmode, strLang, stropbrid)
                             If StrLclRet(0) <> "-1" Then
-                                StrRecCnt = "0"
+                                StrResultStatus = "0"
                             End If
                         Else
                             ' With no pending entry ("0"), the master is updated with stredit "Y"
@@ -482,22 +482,22 @@ Public Class OM_LckTypeEnt
                             If StrUnAuthRet(0) = "0" Then
                                 StrLclRet = objdal.FnUpdAstMSt(strMnuID, strunqid, strmodxml, strDtTime, strUsrID, AllowOverride, stredit, nRecs, strmode, strLang, stropbrid)
                                 If StrLclRet(0) <> "-1" Then
-                                    StrRecCnt = "0"
+                                    StrResultStatus = "0"
                                 End If
                                 StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
                                 If StrLclRet(0) <> "-1" Then
-                                    StrRecCnt = "0"
+                                    StrResultStatus = "0"
                                 End If
                             Else
 
                                 StrLclRet = objuna.FnUpdateUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strscreenxml, strUsrID, strDtTime)
                                 If StrLclRet(0) <> "-1" Then
-                                    StrRecCnt = "0"
+                                    StrResultStatus = "0"
                                 End If
                             End If
                         End If
                         ' P001 reports a commit, and E001 with status "0" a rollback.
-                        If StrRecCnt = "-1" Then
+                        If StrResultStatus = "-1" Then
                             objdatxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
