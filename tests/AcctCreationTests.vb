@@ -1,6 +1,6 @@
 Imports WELNONO.OM_Locker
 
-''' <summary>The locker account opening screen (A1 to A10) against a new database; each screen is opened with FnInitPage.</summary>
+''' <summary>The locker account opening screen against a new database; each screen is opened with FnInitPage.</summary>
 Public Class AcctCreationTests
     Inherits Front
 
@@ -41,7 +41,7 @@ Public Class AcctCreationTests
     End Function
 
     <Fact>
-    Public Sub A1_InitPageFillsBranchDatesAndProduct()
+    Public Sub InitPageFillsBranchDatesAndProduct()
         Dim scr As New OM_AcctCreation With {.ScrXmlSchema = ScreenFile("AcctCreation.xsd"), .ScrXmlCaption = ScreenFile("AcctCreation.caption.xml")}
         Dim ret() As String = scr.FnInitPage(AcctRequest("LCKACC", "N", "", strPrdID:=""))
         Assert.Equal({"001", "15-01-2026", "LCK01"}, {Value(ret(1), "LCK_tInstEnt", "BrID"), Value(ret(1), "LCK_tInstEnt", "OpeningDt"), Value(ret(1), "LCK_tInstEnt", "PrdID")})
@@ -49,7 +49,7 @@ Public Class AcctCreationTests
     End Sub
 
     <Fact>
-    Public Sub A2_NewDrawsTheIdTenureExpiryAndCharges()
+    Public Sub NewDrawsTheIdTenureExpiryAndCharges()
         Dim scr As OM_AcctCreation = Open("LCKACC")
         Dim ret() As String = scr.FnFetchFrmDB(AcctRequest("LCKACC", "N", "", strExpiry:=""))
         Assert.Equal("-1", ret(0))
@@ -61,7 +61,7 @@ Public Class AcctCreationTests
     End Sub
 
     <Fact>
-    Public Sub A3_CustomerAddressAndChargeEvents()
+    Public Sub CustomerAddressAndChargeEvents()
         Dim scr As OM_AcctCreation = Open("LCKACC")
         Dim ret() As String = scr.FnCallFrmUIEvent(AcctRequest("LCKACC", "N", "1"), "TXTCusID", "TextChanged")
         Assert.Equal({"A Holder", "01-01-1980"}, {Value(ret(1), "LCK_tInstEnt", "AcctName"), Value(ret(1), "CUS_tCusMst", "DOB")})
@@ -82,7 +82,7 @@ Public Class AcctCreationTests
     End Sub
 
     <Fact>
-    Public Sub A4_CreateWithoutCheckerStoresTheAccountChargesAndItsAddress()
+    Public Sub CreateWithoutCheckerStoresTheAccountChargesAndItsAddress()
         Dim scr As OM_AcctCreation = Open("LCKACC")
         Dim ret() As String = Create("LCKACC", "Y", scr)
         Assert.Equal("-1", ret(0))
@@ -95,14 +95,14 @@ Public Class AcctCreationTests
     End Sub
 
     <Fact>
-    Public Sub A4_CreateWithCheckerWaitsInTheQueue()
+    Public Sub CreateWithCheckerWaitsInTheQueue()
         Assert.Equal("P006", Codes(Create("LCKACCC")(1)))
         Assert.Equal("N|Y", Stored("Approve || '|' || SendToEdit"))
         Assert.Equal("1", Exec("SELECT COUNT(*) FROM FRW_tUnAuth WHERE MnuID = 'LCKACCC' AND ScrMVal = '001|LCK01|1'"))
     End Sub
 
     <Fact>
-    Public Sub A4_IdTakenMeanwhileGivesANewOne()
+    Public Sub IdTakenMeanwhileGivesANewOne()
         Dim scrA As OM_AcctCreation = Open("LCKACC"), scrB As OM_AcctCreation = Open("LCKACC")
         scrA.FnFetchFrmDB(AcctRequest("LCKACC", "N", ""))
         scrB.FnFetchFrmDB(AcctRequest("LCKACC", "N", ""))
@@ -114,14 +114,14 @@ Public Class AcctCreationTests
     End Sub
 
     <Fact>
-    Public Sub A4_AFailedStepKeepsNothing()
+    Public Sub AFailedStepKeepsNothing()
         Dim ret() As String = Open("LCKACC").FnSetToDB(AcctRequest("LCKACC", "GC", "1", strPKID:="99"), "N")
         Assert.Equal({"0", "E001"}, {ret(0), Codes(ret(1))})
         Assert.Equal("0", Exec("SELECT COUNT(*) FROM LCK_tInstEnt"))
     End Sub
 
     <Fact>
-    Public Sub A5_DraftIsSavedLoadedReplacedAndCreated()
+    Public Sub DraftIsSavedLoadedReplacedAndCreated()
         Dim scr As OM_AcctCreation = Open("LCKACC")
         Assert.Equal("P005", Codes(scr.FnSetToDB(AcctRequest("LCKACC", "NF", "1", strExpiry:="01-01-2027"), "N")(1)))
         Dim strPKID As String = Exec("SELECT HDU_PK_ID FROM FRW_tDraft")
@@ -132,7 +132,7 @@ Public Class AcctCreationTests
     End Sub
 
     <Fact>
-    Public Sub A6_ModifyLoadsTheAccountAndStoresTheChange()
+    Public Sub ModifyLoadsTheAccountAndStoresTheChange()
         Create("LCKACC", "Y")
         Dim scr As OM_AcctCreation = Open("LCKACC")
         Dim ret() As String = scr.FnFetchFrmDB(AcctRequest("LCKACC", "M", "1", "", strExpiry:=""))
@@ -154,7 +154,7 @@ Public Class AcctCreationTests
     End Sub
 
     <Fact>
-    Public Sub A7_CheckerApprovesTheAccountWithItsAddress()
+    Public Sub CheckerApprovesTheAccountWithItsAddress()
         Create("LCKACCC", "Y")
         Dim scr As OM_AcctCreation = Open("LCKACCC", "CHECKER1")
         Dim ret() As String = scr.FnFetchFrmDB(AcctRequest("LCKACCC", "U", "", strPKID:=Exec("SELECT HDU_PK_ID FROM FRW_tUnAuth"), strUsr:="CHECKER1"))
@@ -169,7 +169,7 @@ Public Class AcctCreationTests
     End Sub
 
     <Fact>
-    Public Sub A7_RejectRemovesTheEntryAndMarksTheAccount()
+    Public Sub RejectRemovesTheEntryAndMarksTheAccount()
         Create("LCKACCC")
         Assert.Equal("P004", Codes(Open("LCKACCC", "CHECKER1").FnSetToDB(AcctRequest("LCKACCC", "R", "1", strUsr:="CHECKER1"), "N")(1)))
         Assert.Equal("Y|0", Stored("Reject || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth)"))
@@ -178,7 +178,7 @@ Public Class AcctCreationTests
     End Sub
 
     <Fact>
-    Public Sub A8_ViewAndHistory()
+    Public Sub ViewAndHistory()
         Create("LCKACC")
         Dim scr As OM_AcctCreation = Open("LCKACC")
         Assert.Equal("14-01-2027", Value(scr.FnFetchFrmDB(AcctRequest("LCKACC", "V", "1", strExpiry:=""))(1), "LCK_tInstEnt", "ExpiryDt"))
@@ -189,14 +189,14 @@ Public Class AcctCreationTests
     End Sub
 
     <Fact>
-    Public Sub A9_DeleteRemovesTheAccount()
+    Public Sub DeleteRemovesTheAccount()
         Create("LCKACC")
         Assert.Equal("P002", Codes(Open("LCKACC").FnDeleteFrmDB(AcctRequest("LCKACC", "D", "1"))(1)))
         Assert.Equal("0|0", Exec("SELECT (SELECT COUNT(*) FROM LCK_tInstEnt) || '|' || (SELECT COUNT(*) FROM LON_tAcctCharges)"))
     End Sub
 
     <Fact>
-    Public Sub A10_ListOfTheProductsCharges()
+    Public Sub ListOfTheProductsCharges()
         Dim strList As String = Open("LCKACC").FnRtnListItem("LCharge", AcctRequest("LCKACC", "N", ""))
         Assert.Equal({"C1", "C2"}, XElement.Parse(strList).Elements("LCharge").Select(Function(e) e.Element("ChargeId").Value).ToArray())
     End Sub

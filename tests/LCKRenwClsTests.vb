@@ -1,6 +1,6 @@
 Imports WELNONO.OM_Locker
 
-''' <summary>The renewal or closure screen (R1, R2, R4 to R8) on approved account 001|LCK01|1, which expires 14-01-2027.</summary>
+''' <summary>The renewal or closure screen on approved account 001|LCK01|1, which expires 14-01-2027.</summary>
 Public Class LCKRenwClsTests
     Inherits Front
 
@@ -30,14 +30,14 @@ Public Class LCKRenwClsTests
     End Function
 
     <Fact>
-    Public Sub R1_InitPageFillsProductBranchAndTask()
+    Public Sub InitPageFillsProductBranchAndTask()
         Dim ret() As String = Screen().FnInitPage(RenwRequest("LCKRNW", "M", "Renewal"))
         Assert.Equal({"LCK01", "001", "001", "15-01-2026"}, {Value(ret(1), "LCK_tInstEnt", "PrdID"), Value(ret(1), "LCK_tInstEnt", "BrID"), Value(ret(1), "TBLCONTROL", "OprBrID"), Value(ret(1), "TBLCONTROL", "BusnsDate")})
         Assert.Equal("TSK_Renew", Entity(ret(1), "evTASKNAME"))
     End Sub
 
     <Fact>
-    Public Sub R2_ModifyLoadsTheAccountWithItsNames()
+    Public Sub ModifyLoadsTheAccountWithItsNames()
         Dim ret() As String = Screen().FnFetchFrmDB(RenwRequest("LCKRNW", "M"))
         Assert.Equal("-1", ret(0))
         Assert.Equal({"14-01-2027", "14-01-2027"}, {Value(ret(1), "LCK_tInstEnt", "ExpiryDt"), Value(ret(1), "TBLCONTROL", "PrevExpDate")})
@@ -46,7 +46,7 @@ Public Class LCKRenwClsTests
     End Sub
 
     <Fact>
-    Public Sub R2_UnknownAccountOrWrongFieldIsRefused()
+    Public Sub UnknownAccountOrWrongFieldIsRefused()
         Dim ret() As String = Screen().FnFetchFrmDB(RenwRequest("LCKRNW", "M", strAcctID:="7"))
         Assert.Equal({"0", "V017"}, {ret(0), Codes(ret(1))})
         ret = Screen().FnFetchFrmDB(RenwRequest("LCKRNW", "M", strAcctID:=""))
@@ -54,7 +54,7 @@ Public Class LCKRenwClsTests
     End Sub
 
     <Fact>
-    Public Sub R4_SaveWithoutCheckerRenewsTheAccount()
+    Public Sub SaveWithoutCheckerRenewsTheAccount()
         Dim ret() As String = Screen().FnSetToDB(RenwRequest("LCKRNW", "MC", "Renewal", "14-01-2027", "01-01-2027"), "N")
         Assert.Equal({"0", "V002"}, {ret(0), Codes(ret(1))})
         ret = Screen().FnSetToDB(RenwRequest("LCKRNW", "MC", "Renewal", "14-01-2027", "13-01-2028", strAcctID:="7"), "N")
@@ -66,7 +66,7 @@ Public Class LCKRenwClsTests
     End Sub
 
     <Fact>
-    Public Sub R4_SaveWithCheckerQueuesTheChangeAfterTheParentsEntry()
+    Public Sub SaveWithCheckerQueuesTheChangeAfterTheParentsEntry()
         Dim scr As OM_LCKRenwCls = Screen()
         scr.ParentMnuId = "LCKACC"
         scr.ParentXML = "<PARENT />"
@@ -79,7 +79,7 @@ Public Class LCKRenwClsTests
     End Sub
 
     <Fact>
-    Public Sub R5_CheckerApprovesTheRenewalWithHistory()
+    Public Sub CheckerApprovesTheRenewalWithHistory()
         Renew(Screen(), "LCKRNWC")
         Dim scr As OM_LCKRenwCls = Screen()
         Dim ret() As String = scr.FnFetchFrmDB(RenwRequest("LCKRNWC", "U", strAcctID:="", strPKID:=Exec("SELECT HDU_PK_ID FROM FRW_tUnAuth"), strUsr:="CHECKER1"))
@@ -92,7 +92,7 @@ Public Class LCKRenwClsTests
     End Sub
 
     <Fact>
-    Public Sub R5_RejectRemovesTheEntryAndMarksTheAccount()
+    Public Sub RejectRemovesTheEntryAndMarksTheAccount()
         Assert.Equal("0", Screen().FnSetToDB(RenwRequest("LCKRNWC", "R", strUsr:="CHECKER1"), "N")(0))
         Assert.Equal("N", Exec("SELECT Reject FROM LCK_tInstEnt"))
         Renew(Screen(), "LCKRNWC")
@@ -101,7 +101,7 @@ Public Class LCKRenwClsTests
     End Sub
 
     <Fact>
-    Public Sub R6_ViewAndHistory()
+    Public Sub ViewAndHistory()
         Renew(Screen(), "LCKRNWC")
         Screen().FnSetToDB(RenwRequest("LCKRNWC", "A", strUsr:="CHECKER1"), "N")
         Dim scr As OM_LCKRenwCls = Screen()
@@ -116,7 +116,7 @@ Public Class LCKRenwClsTests
     End Sub
 
     <Fact>
-    Public Sub R7_DeleteWithdrawsAPendingRenewal()
+    Public Sub DeleteWithdrawsAPendingRenewal()
         Dim ret() As String = Screen().FnDeleteFrmDB(RenwRequest("LCKRNWC", "D"))
         Assert.Equal({"0", "V099"}, {ret(0), Codes(ret(1))})
         Renew(Screen(), "LCKRNWC")
@@ -125,7 +125,7 @@ Public Class LCKRenwClsTests
     End Sub
 
     <Fact>
-    Public Sub R8_ListItems()
+    Public Sub ListItems()
         Assert.Contains("<BrName>Main Branch</BrName>", Screen().FnRtnListItem("Branch", RenwRequest("LCKRNW", "M")))
     End Sub
 End Class

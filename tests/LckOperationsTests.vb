@@ -1,6 +1,6 @@
 Imports WELNONO.OM_Locker
 
-''' <summary>The locker operations screen (O1 to O8) against a new database.</summary>
+''' <summary>The locker operations screen against a new database.</summary>
 Public Class LckOperationsTests
     Inherits Front
 
@@ -28,7 +28,7 @@ Public Class LckOperationsTests
     End Function
 
     <Fact>
-    Public Sub O1_InitPageFillsProductAndBranches()
+    Public Sub InitPageFillsProductAndBranches()
         Dim ret() As String = Screen().FnInitPage(Request("LCKOPR", "N", Detail(Row("LCK_tOperations", "BrID=", "PrdID=", "AcctID=", "DAcctID=", "LckOprId="), Row("TBLCONTROL", "OprBrID=", "BusnsDate="), Row("TBLCONTROLDEF", "HDU_PK_ID="))))
         Assert.Equal("-1", ret(0))
         Assert.Equal("LCK01", Value(ret(1), "LCK_tOperations", "PrdID"))
@@ -38,7 +38,7 @@ Public Class LckOperationsTests
     End Sub
 
     <Fact>
-    Public Sub O2_CreateWithoutCheckerIsApprovedWithHistory()
+    Public Sub CreateWithoutCheckerIsApprovedWithHistory()
         Dim ret() As String = Create(Screen(), "LCKOPR")
         Assert.Equal("-1", ret(0))
         Assert.Equal("P020", Codes(ret(1)))
@@ -46,7 +46,7 @@ Public Class LckOperationsTests
     End Sub
 
     <Fact>
-    Public Sub O2_CreateWithCheckerQueuesTheParentEntryFirst()
+    Public Sub CreateWithCheckerQueuesTheParentEntryFirst()
         Dim scr As OM_LckOperations = Screen()
         scr.ParentMnuId = "LCKACC"
         scr.ParentXML = "<PARENT />"
@@ -57,7 +57,7 @@ Public Class LckOperationsTests
     End Sub
 
     <Fact>
-    Public Sub O2_IdTakenMeanwhileGivesANewOne()
+    Public Sub IdTakenMeanwhileGivesANewOne()
         Dim scrA As OM_LckOperations = Screen(), scrB As OM_LckOperations = Screen()
         Assert.Equal("1", Value(scrA.FnFetchFrmDB(OprRequest("LCKOPR", "N", ""))(1), "LCK_tOperations", "LckOprId"))
         Assert.Equal("1", Value(scrB.FnFetchFrmDB(OprRequest("LCKOPR", "N", ""))(1), "LCK_tOperations", "LckOprId"))
@@ -68,14 +68,14 @@ Public Class LckOperationsTests
     End Sub
 
     <Fact>
-    Public Sub O2_MissingAccountIsRefused()
+    Public Sub MissingAccountIsRefused()
         Dim ret() As String = Screen().FnFetchFrmDB(OprRequest("LCKOPR", "N", "", strAcctID:=""))
         Assert.Equal("0", ret(0))
         Assert.Equal("AcctID", XElement.Parse(ret(1)).Element("ERRMSG").Element("MSG").Attribute("CTRL").Value)
     End Sub
 
     <Fact>
-    Public Sub O3_DraftIsSavedLoadedReplacedAndCreated()
+    Public Sub DraftIsSavedLoadedReplacedAndCreated()
         Dim scr As OM_LckOperations = Screen()
         Assert.Equal("P005", Codes(scr.FnSetToDB(OprRequest("LCKOPR", "NF", "1", "Draft One"), "N")(1)))
         Dim strPKID As String = Exec("SELECT HDU_PK_ID FROM FRW_tDraft")
@@ -86,7 +86,7 @@ Public Class LckOperationsTests
     End Sub
 
     <Fact>
-    Public Sub O4_ModifyWithoutCheckerChangesTheOperation()
+    Public Sub ModifyWithoutCheckerChangesTheOperation()
         Dim scr As OM_LckOperations = Screen()
         Create(scr, "LCKOPR")
         Assert.Equal("A Holder", Value(scr.FnFetchFrmDB(OprRequest("LCKOPR", "M", "1", ""))(1), "LCK_tOperations", "VisitorName"))
@@ -97,7 +97,7 @@ Public Class LckOperationsTests
     End Sub
 
     <Fact>
-    Public Sub O4_ModifyWithCheckerIsQueued()
+    Public Sub ModifyWithCheckerIsQueued()
         Dim scr As OM_LckOperations = Screen()
         Create(scr, "LCKOPR")
         Assert.Equal("P001", Codes(scr.FnSetToDB(OprRequest("LCKOPRC", "MC", "1", "C Holder"), "N")(1)))
@@ -106,7 +106,7 @@ Public Class LckOperationsTests
     End Sub
 
     <Fact>
-    Public Sub O5_CheckerApprovesOrRejectsTheQueuedOperation()
+    Public Sub CheckerApprovesOrRejectsTheQueuedOperation()
         Dim scr As OM_LckOperations = Screen()
         Create(scr, "LCKOPRC")
         Dim ret() As String = scr.FnFetchFrmDB(OprRequest("LCKOPRC", "U", "", "", Exec("SELECT HDU_PK_ID FROM FRW_tUnAuth"), "CHECKER1"))
@@ -124,7 +124,7 @@ Public Class LckOperationsTests
     End Sub
 
     <Fact>
-    Public Sub O6_ViewShowsTheOperationAndHistoryItsRow()
+    Public Sub ViewShowsTheOperationAndHistoryItsRow()
         Dim scr As OM_LckOperations = Screen()
         Create(scr, "LCKOPR")
         Assert.Equal("A Holder", Value(scr.FnFetchFrmDB(OprRequest("LCKOPR", "V", "1", ""))(1), "LCK_tOperations", "VisitorName"))
@@ -135,7 +135,7 @@ Public Class LckOperationsTests
     End Sub
 
     <Fact>
-    Public Sub O7_DeleteRemovesTheOperation()
+    Public Sub DeleteRemovesTheOperation()
         Dim scr As OM_LckOperations = Screen()
         Create(scr, "LCKOPR")
         Assert.Equal("P002", Codes(scr.FnDeleteFrmDB(OprRequest("LCKOPR", "D", "1"))(1)))
@@ -145,7 +145,7 @@ Public Class LckOperationsTests
     End Sub
 
     <Fact>
-    Public Sub O8_ListItemsAndTheOperationIds()
+    Public Sub ListItemsAndTheOperationIds()
         Dim scr As OM_LckOperations = Screen()
         Assert.Contains("<BrName>City Branch</BrName>", scr.FnRtnListItem("Branch", OprRequest("LCKOPR", "N", "")))
         Assert.Equal("1", scr.FnGenerateLOprID("MAKER1LCKOPR", "LOpr"))

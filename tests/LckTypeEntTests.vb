@@ -1,6 +1,6 @@
 Imports WELNONO.OM_Locker
 
-''' <summary>The locker types screen (T2 to T8) against a new database, one OM object per screen as a front end keeps it.</summary>
+''' <summary>The locker types screen against a new database, one OM object per screen as a front end keeps it.</summary>
 Public Class LckTypeEntTests
     Inherits Front
 
@@ -30,7 +30,7 @@ Public Class LckTypeEntTests
     End Function
 
     <Fact>
-    Public Sub T2_CreateWithoutCheckerIsApproved()
+    Public Sub CreateWithoutCheckerIsApproved()
         Dim scr As OM_LckTypeEnt = Screen()
         Assert.Equal("1", Value(scr.FnFetchFrmDB(KeyRequest("LCKTYP", "N", ""))(1), "LCK_tTypeEnt", "LckTypeID"))
         Dim ret() As String = scr.FnSetToDB(TypeRequest("LCKTYP", "NC", "1"), "N")
@@ -41,14 +41,14 @@ Public Class LckTypeEntTests
     End Sub
 
     <Fact>
-    Public Sub T2_CreateWithCheckerWaitsInTheQueue()
+    Public Sub CreateWithCheckerWaitsInTheQueue()
         Assert.Equal("P006", Codes(Create("LCKTYPC")))
         Assert.Equal("N", Exec("SELECT Approve FROM LCK_tTypeEnt WHERE LckTypeID = '1'"))
         Assert.Contains("<LckTypeID>1</LckTypeID>", Exec("SELECT ScrXML FROM FRW_tUnAuth WHERE MnuID = 'LCKTYPC' AND ScrMVal = '1'"))
     End Sub
 
     <Fact>
-    Public Sub T2_IdTakenMeanwhileGivesTheNextOne()
+    Public Sub IdTakenMeanwhileGivesTheNextOne()
         Dim scrA As OM_LckTypeEnt = Screen(), scrB As OM_LckTypeEnt = Screen()
         scrA.FnFetchFrmDB(KeyRequest("LCKTYP", "N", ""))
         scrB.FnFetchFrmDB(KeyRequest("LCKTYP", "N", ""))
@@ -61,7 +61,7 @@ Public Class LckTypeEntTests
     End Sub
 
     <Fact>
-    Public Sub T2_TypeInTheMasterOrAWrongFieldIsRefused()
+    Public Sub TypeInTheMasterOrAWrongFieldIsRefused()
         Create("LCKTYP")
         Dim ret() As String = Screen().FnSetToDB(TypeRequest("LCKTYP", "NC", "1"), "N")
         Assert.Equal("1", ret(0))
@@ -78,7 +78,7 @@ Public Class LckTypeEntTests
     End Sub
 
     <Fact>
-    Public Sub T3_DraftIsSavedLoadedReplacedAndCreated()
+    Public Sub DraftIsSavedLoadedReplacedAndCreated()
         Dim scr As OM_LckTypeEnt = Screen()
         Assert.Equal("P005", Codes(scr.FnSetToDB(TypeRequest("LCKTYP", "NF", "1", "40"), "N")(1)))
         Dim strPKID As String = Exec("SELECT HDU_PK_ID FROM FRW_tDraft")
@@ -93,7 +93,7 @@ Public Class LckTypeEntTests
     End Sub
 
     <Fact>
-    Public Sub T4_ModifyWithoutCheckerChangesTheTypeAtOnce()
+    Public Sub ModifyWithoutCheckerChangesTheTypeAtOnce()
         Create("LCKTYP")
         Dim scr As OM_LckTypeEnt = Screen()
         Dim ret() As String = scr.FnFetchFrmDB(KeyRequest("LCKTYP", "M", "1"))
@@ -108,7 +108,7 @@ Public Class LckTypeEntTests
     End Sub
 
     <Fact>
-    Public Sub T4_ModifyWithCheckerIsQueuedUntilApproved()
+    Public Sub ModifyWithCheckerIsQueuedUntilApproved()
         Create("LCKTYP")
         Dim scr As OM_LckTypeEnt = Screen()
         Assert.Equal("P001", Codes(scr.FnSetToDB(TypeRequest("LCKTYPC", "MC", "1", "60"), "N")(1)))
@@ -121,14 +121,14 @@ Public Class LckTypeEntTests
     End Sub
 
     <Fact>
-    Public Sub T4_ModifyOfAnUnknownTypeGivesV002()
+    Public Sub ModifyOfAnUnknownTypeGivesV002()
         Dim ret() As String = Screen().FnFetchFrmDB(KeyRequest("LCKTYP", "M", "9"))
         Assert.Equal("1", ret(0))
         Assert.Equal("V002", Codes(ret(1)))
     End Sub
 
     <Fact>
-    Public Sub T5_CheckerLoadsAndApprovesTheQueuedType()
+    Public Sub CheckerLoadsAndApprovesTheQueuedType()
         Create("LCKTYPC", "55")
         Dim scr As OM_LckTypeEnt = Screen()
         Dim ret() As String = scr.FnFetchFrmDB(KeyRequest("LCKTYPC", "U", "", Exec("SELECT HDU_PK_ID FROM FRW_tUnAuth"), "CHECKER1"))
@@ -141,7 +141,7 @@ Public Class LckTypeEntTests
     End Sub
 
     <Fact>
-    Public Sub T5_ApproveIsRefusedWhenNothingIsPendingToItsMakerOrFromAnotherBranch()
+    Public Sub ApproveIsRefusedWhenNothingIsPendingToItsMakerOrFromAnotherBranch()
         Create("LCKTYP")
         Assert.Equal("P014", Codes(Screen().FnSetToDB(TypeRequest("LCKTYPC", "A", "1", strUsr:="CHECKER1"), "N")(1)))
         Screen().FnSetToDB(TypeRequest("LCKTYPC", "MC", "1", "60"), "N")
@@ -152,7 +152,7 @@ Public Class LckTypeEntTests
     End Sub
 
     <Fact>
-    Public Sub T5_RejectRemovesTheEntryAndMarksTheType()
+    Public Sub RejectRemovesTheEntryAndMarksTheType()
         Create("LCKTYPC")
         Assert.Equal("P004", Codes(Screen().FnSetToDB(TypeRequest("LCKTYPC", "R", "1", strUsr:="CHECKER1"), "N")(1)))
         Assert.Equal("Y|0", Exec("SELECT Reject || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth) FROM LCK_tTypeEnt"))
@@ -161,7 +161,7 @@ Public Class LckTypeEntTests
     End Sub
 
     <Fact>
-    Public Sub T6_ViewShowsTheMasterAndHistoryItsRow()
+    Public Sub ViewShowsTheMasterAndHistoryItsRow()
         Create("LCKTYP", "33")
         Dim scr As OM_LckTypeEnt = Screen()
         Assert.Equal("33", Value(scr.FnFetchFrmDB(KeyRequest("LCKTYP", "V", "1"))(1), "LCK_tTypeEnt", "SecPercentUBound"))
@@ -173,7 +173,7 @@ Public Class LckTypeEntTests
     End Sub
 
     <Fact>
-    Public Sub T7_DeleteRemovesTheTypeAndItsEntries()
+    Public Sub DeleteRemovesTheTypeAndItsEntries()
         Create("LCKTYPC")
         Assert.Equal("P002", Codes(Screen().FnDeleteFrmDB(TypeRequest("LCKTYPC", "D", "1"))(1)))
         Assert.Equal("0|0", Exec("SELECT (SELECT COUNT(*) FROM LCK_tTypeEnt) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth)"))
@@ -182,7 +182,7 @@ Public Class LckTypeEntTests
     End Sub
 
     <Fact>
-    Public Sub T8_ListItemsAnswerTheListOfAPurpose()
+    Public Sub ListItemsAnswerTheListOfAPurpose()
         Dim strList As String = Screen().FnRtnListItem("Branch", KeyRequest("LCKTYP", "N", ""))
         Assert.Equal({"001", "002"}, XElement.Parse(strList).Elements("Branch").Select(Function(e) e.Element("BrID").Value).ToArray())
     End Sub

@@ -1,6 +1,6 @@
 Imports WELNONO.OM_Locker
 
-''' <summary>The jobs that read and answer the screen alone: opening, UI events and task rows.</summary>
+''' <summary>What reads and answers the screen alone: opening, UI events and task rows.</summary>
 Public Class UIEventTests
     Inherits Front
 
@@ -13,7 +13,7 @@ Public Class UIEventTests
     End Function
 
     <Fact>
-    Public Sub T1_InitPageSetsOperatorBranch()
+    Public Sub InitPageSetsOperatorBranch()
         Dim ret() As String = TypeScreen().FnInitPage(TypeRequest("N"), False)
         Assert.Equal("-1", ret(0))
         Assert.Equal("007", Value(ret(1), "LCK_tTypeEnt", "BrID"))
@@ -21,7 +21,7 @@ Public Class UIEventTests
     End Sub
 
     <Fact>
-    Public Sub T9_SecAmtChkEnablesOrClearsBounds()
+    Public Sub SecAmtChkEnablesOrClearsBounds()
         Dim scr As OM_LckTypeEnt = TypeScreen()
         Dim ret() As String = scr.FnCallFrmUIEvent(TypeRequest("N"), "SecAmtChk", "CheckedChanged")
         Assert.Equal("TSK_DSB", Entity(ret(1), "evTASKNAME"))
@@ -38,7 +38,7 @@ Public Class UIEventTests
     End Function
 
     <Fact>
-    Public Sub R3_RenewalStartsAtPreviousExpiryAndClosureSwapsDates()
+    Public Sub RenewalStartsAtPreviousExpiryAndClosureSwapsDates()
         Dim scr As New OM_LCKRenwCls With {.ScrXmlSchema = ScreenFile("LCKRenwCls.xsd"), .ScrXmlCaption = ScreenFile("LCKRenwCls.caption.xml")}
         Dim ret() As String = scr.FnCallFrmUIEvent(RenewalRequest("Renewal"), "CBOAccStatus", "SelectedIndexChanged")
         Assert.Equal("TSK_Renew", Entity(ret(1), "evTASKNAME"))
@@ -64,7 +64,7 @@ Public Class UIEventTests
     End Sub
 
     <Fact>
-    Public Sub R8_TaskGroupWritesOneRow()
+    Public Sub TaskGroupWritesOneRow()
         Dim scr As New OM_LCKRenwCls
         Dim ds As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS("<DETAIL />", ScreenFile("LCKRenwCls.xsd"))
         scr.FnTaskGroup(ds, "txtExpiryDt", "Y"c, "Y"c, "N"c, FocusToCtlID:="txtOpeningDt", IsNewDataRow:=True)
@@ -74,7 +74,7 @@ Public Class UIEventTests
     End Sub
 
     <Fact>
-    Public Sub O8_UIEventReturnsTheScreen()
+    Public Sub UIEventReturnsTheScreen()
         Dim scr As New OM_LckOperations With {.ScrXmlSchema = ScreenFile("LckOperations.xsd"), .ScrXmlCaption = ScreenFile("LckOperations.caption.xml")}
         Dim ret() As String = scr.FnCallFrmUIEvent(Request("LCKOPR", "N", Detail(Row("LCK_tOperations", "AcctID=5", "VisitorName=A Holder"))), "TXTAcctID", "TextChanged")
         Assert.Equal("-1", ret(0))
