@@ -118,7 +118,7 @@ Public Class OM_AcctCreation
     ''' </summary>
     Public Function FnFetchFrmDB(ByVal strXml As String, Optional ByVal AllowOverride As Boolean = False) As String()
         Try
-            Dim dsNational As New DataSet
+            Dim dsPeriod As New DataSet
             Dim intI As Integer
             Dim StrApp(), StrLoc() As String
             Dim StrPerdRet(), StrChrgRet() As String
@@ -169,8 +169,8 @@ Public Class OM_AcctCreation
                         'For getting the period (tenure months) of the product
                         StrPerdRet = objDAL.FnTenure(strUnqID, StrPrdID)
                         If StrPerdRet(0) = "-1" Then
-                            dsNational = objTDll.FnXMLToDS(StrPerdRet(1), "")
-                            DsRtn.Tables("LCK_tInstEnt").Rows(0)("TennureMonths") = dsNational.Tables(0).Rows(0)("LnPeriodMns")
+                            dsPeriod = objTDll.FnXMLToDS(StrPerdRet(1), "")
+                            DsRtn.Tables("LCK_tInstEnt").Rows(0)("TennureMonths") = dsPeriod.Tables(0).Rows(0)("LnPeriodMns")
                         End If
                         If Ds.Tables("LCK_tInstEnt").Rows(0)("OpeningDt") <> "" Then
                             ' Expiry is the opening date plus the tenure in months, less one day,

@@ -587,12 +587,12 @@ Public Class OM_LCKRenwCls
                         dsapp = objTheDll.FnXMLToDS(StrApprvRet(1), "")
                         dsscr = objTheDll.FnXMLToDS(CStr(dsapp.Tables(0).Rows(0).Item(0)), "")
                         ds = dsscr.Copy
-                        Dim TblCnt As Integer
+                        Dim ColCnt As Integer
                         ' Column 0 of the approved queue row holds the screen XML parsed just
                         ' above, so copying starts at 1. Every other column of that row becomes a
                         ' string column on each row of the record's first table.
-                        For TblCnt = 1 To dsapp.Tables(0).Columns.Count - 1
-                            FnAssignToDS(ds, dsapp.Tables(0).Columns(TblCnt).ToString(), CStr(dsapp.Tables(0).Rows(0).Item(TblCnt)))
+                        For ColCnt = 1 To dsapp.Tables(0).Columns.Count - 1
+                            FnAssignToDS(ds, dsapp.Tables(0).Columns(ColCnt).ToString(), CStr(dsapp.Tables(0).Rows(0).Item(ColCnt)))
                         Next
 
                         strXML = objTheDll.FnDSToXML(ds)
